@@ -512,7 +512,7 @@ Public Class WelvaVio
                                         Else
                                             usedEdges(j) = bUseInfo22
                                             otherEdges(j) = bUseInfo44
-                                            If bTangent = True Then
+                                            If bTangent2 = True Then
                                                 usedEntity(j) = bUseInfo22(0)
                                             Else
                                                 usedSketchPoint(j) = swSketchPoint2
