@@ -31,6 +31,65 @@ Namespace NativeInterop
         Public Function lstrlenA(ByVal lpString As String) As Integer
         End Function
 
+        <DllImport("kernel32.dll", EntryPoint:="CreateFileA", CharSet:=CharSet.Ansi)>
+        Private Function CreateFileA(ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As Integer, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As Integer) As IntPtr
+        End Function
+
+        <DllImport("kernel32.dll", EntryPoint:="WriteFile", CharSet:=CharSet.Ansi)>
+        Private Function WriteFile(ByVal hFile As IntPtr, ByVal lpBuffer As Byte(), ByVal nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, ByVal lpOverlapped As Integer) As Integer
+        End Function
+
+        <DllImport("kernel32.dll", EntryPoint:="ReadFile", CharSet:=CharSet.Ansi)>
+        Private Function ReadFile(ByVal hFile As IntPtr, ByVal lpBuffer As Byte(), ByVal nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer, ByVal lpOverlapped As Integer) As Integer
+        End Function
+
+        ''' <summary>
+        ''' Opens the dongle at the device path for reading and writing (GENERIC_READ and
+        ''' GENERIC_WRITE, shared, OPEN_EXISTING). Returns 0 when it is open, -1 when not.
+        ''' </summary>
+        Private Function DSXvk7RNBb(ByRef handle As Integer, ByVal device As Object) As Integer
+            handle = CInt(CreateFileA(CStr(device), &HC0000000, 3, 0, 3, 0, 0))
+            If handle = -1 Then
+                Return -1
+            End If
+            Return 0
+        End Function
+
+        Private Function LWkvXdhDUK(ByVal handle As Integer, ByVal buffer As Byte(), ByVal length As Integer) As Boolean
+            Dim written As Integer
+            Return WriteFile(New IntPtr(handle), buffer, length, written, 0) <> 0 And written = length
+        End Function
+
+        Private Function PvMvouoTpv(ByVal handle As Integer, ByVal buffer As Byte(), ByVal length As Integer) As Boolean
+            Dim read As Integer
+            Return ReadFile(New IntPtr(handle), buffer, length, read, 0) <> 0 And read = length
+        End Function
+
+        ''' <summary>
+        ''' The 8-byte key from the two password halves, each a hex text of 4 bytes: the first
+        ''' half gives bytes 0 to 3, the second bytes 4 to 7.
+        ''' </summary>
+        Private Sub lOAv1ltFiV(ByVal first As Object, ByVal second As Object, ByVal key As Byte())
+            Dim half As Byte() = Nothing
+            DtPv4I8ZSa(first, half)
+            Array.Copy(half, 0, key, 0, 4)
+            DtPv4I8ZSa(second, half)
+            Array.Copy(half, 0, key, 4, 4)
+        End Sub
+
+        ''' <summary>
+        ''' A hex key text into its bytes, two digits a byte, in a 16-byte header: the two 8-byte
+        ''' halves that ReadHeaderValue sends. Bytes the text does not reach stay 0.
+        ''' </summary>
+        Private Sub DtPv4I8ZSa(ByVal keyData As Object, ByRef header As Byte())
+            Dim text As String = CStr(keyData)
+            Dim index As Integer
+            header = New Byte(15) {}
+            For index = 0 To Math.Min(text.Length \ 2, 16) - 1
+                header(index) = Convert.ToByte(text.Substring(2 * index, 2), 16)
+            Next
+        End Sub
+
         Public Function ReadStringChunks(ByRef value As String, ByVal address As Short, ByVal length As Integer, ByVal key1 As Object, ByVal key2 As Object, ByVal handle As Object) As Short
             Dim result As Short
             Dim status As Integer
@@ -69,7 +128,7 @@ Namespace NativeInterop
             ' The semaphore is named, so every process that uses the same name shares one object
             ' with a single slot, and only one caller at a time talks to the device. A wait of -1
             ' blocks with no timeout.
-            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(WlLTTV2cJQPorc0gHMI(16778))))
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
             WaitForSingleObject(CType(semaphore, IntPtr), -1)
             For chunkIndex = 0 To CShort(length \ chunkSize - 1)
                 status = Tmvv6p6c25(data, CShort(address + chunkIndex * chunkSize), CShort(chunkSize), keyBuffer, handle, CShort(chunkIndex * chunkSize))
@@ -116,7 +175,7 @@ Namespace NativeInterop
             Dim buffer As Byte()
             buffer = New Byte(8) {}
             DtPv4I8ZSa(keyData, header)
-            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(WlLTTV2cJQPorc0gHMI(16778))))
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
             WaitForSingleObject(CType(semaphore, IntPtr), -1)
             ' The second call runs only when the first succeeds, and both run under the same lock.
             status = iXJv3rr6wy(header, 0, handle, 8)
@@ -133,7 +192,7 @@ Namespace NativeInterop
             Dim result As Integer
             Dim status As Integer
             Dim semaphore As Integer
-            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(WlLTTV2cJQPorc0gHMI(16778))))
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
             WaitForSingleObject(CType(semaphore, IntPtr), -1)
             status = OPZvfC1WBM(first, second, handle, 0)
             ReleaseSemaphore(CType(semaphore, IntPtr), 1, 0)
@@ -162,7 +221,7 @@ Namespace NativeInterop
             target = New Byte(length) {}
             RtlMoveMemory(source, CStr(text), copyLength)
             nn0QReIK8s29c7BpttB(source, target, 0)
-            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(WlLTTV2cJQPorc0gHMI(16778))))
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
             WaitForSingleObject(CType(semaphore, IntPtr), -1)
             ' The buffers are processed in 8-byte blocks at offsets 0, 8, 16 and so on. When
             ' length is not a multiple of 8, the tail bytes are not passed to OPZvfC1WBM. For
@@ -179,7 +238,7 @@ Namespace NativeInterop
             hex = ""
             ' Every byte up to length is formatted, including bytes that no block call processed.
             For index = 0 To length - 1
-                hex = hex & target(index).ToString(CStr(WlLTTV2cJQPorc0gHMI(16770)))
+                hex = hex & target(index).ToString(CStr(Global.Resources.IntBoxer.GetValue(16770)))
             Next
             result = status
             Return result
@@ -189,9 +248,9 @@ Namespace NativeInterop
             Dim result As Integer
             Dim status As Integer
             Dim semaphore As Integer
-            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(WlLTTV2cJQPorc0gHMI(16778))))
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
             WaitForSingleObject(CType(semaphore, IntPtr), -1)
-            status = zj9rKAIQ9c9QKZtNa2X(handle)
+            status = CheckBlockChecksum(handle)
             ReleaseSemaphore(CType(semaphore, IntPtr), 1, 0)
             CloseHandle(CType(semaphore, IntPtr))
             result = status
@@ -238,7 +297,7 @@ Namespace NativeInterop
             Dim result As Integer
             Dim status As Integer
             Dim semaphore As Integer
-            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(WlLTTV2cJQPorc0gHMI(16778))))
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
             WaitForSingleObject(CType(semaphore, IntPtr), -1)
             status = ReadPayloadCode(value, handle)
             ReleaseSemaphore(CType(semaphore, IntPtr), 1, 0)
@@ -274,6 +333,118 @@ Namespace NativeInterop
             value = response(0)
             result = 0
             Return result
+        End Function
+
+        ''' <summary>
+        ''' The byte-at-a-time fallback of ReadStringChunks: reads length bytes from address on
+        ''' through BuildHeaderRecord, under the same named semaphore. value is set only when every
+        ''' byte was read; otherwise the first failure's code is returned.
+        ''' </summary>
+        Private Function OkpbSaxFlF(ByRef value As String, ByVal address As Short, ByVal length As Integer, ByVal key1 As Object, ByVal key2 As Object, ByVal handle As Object) As Short
+            Dim status As Integer
+            Dim keyBuffer As Byte() = New Byte(8) {}
+            Dim data As Byte() = New Byte(length) {}
+            Dim semaphore As Integer
+            Dim index As Integer
+            Dim builder As StringBuilder
+            lOAv1ltFiV(key1, key2, keyBuffer)
+            semaphore = CInt(CreateSemaphoreA(0, 1, 1, CStr(Global.Resources.IntBoxer.GetValue(16778))))
+            WaitForSingleObject(CType(semaphore, IntPtr), -1)
+            For index = 0 To length - 1
+                status = BuildHeaderRecord(data(index), CShort(address + index), keyBuffer, handle)
+                If status <> 0 Then
+                    Exit For
+                End If
+            Next
+            ReleaseSemaphore(CType(semaphore, IntPtr), 1, 0)
+            CloseHandle(CType(semaphore, IntPtr))
+            If status = 0 Then
+                builder = New StringBuilder("", length)
+                RtlMoveMemory(builder, data, length)
+                value = builder.ToString()
+            End If
+            Return CShort(status)
+        End Function
+
+        Private Sub Y0CpQgIxgVvOY5RsF2b(ByVal builder As StringBuilder, ByVal value As Integer)
+            builder.Append(Chr(value))
+        End Sub
+
+        ''' <summary>
+        ''' Copies source into target from start on, so that bytes no block call reaches are
+        ''' formatted as they are.
+        ''' </summary>
+        Private Sub nn0QReIK8s29c7BpttB(ByVal source As Byte(), ByVal target As Byte(), ByVal start As Integer)
+            Array.Copy(source, start, target, start, source.Length - start)
+        End Sub
+
+        ''' <summary>
+        ''' Sends one 8-byte half of the key with command byte &amp;H22: the half's index, then the
+        ''' 8 bytes of header from offset on. A nonzero reply byte gives -82. A failed open gives
+        ''' -92, a failed write -93 and a failed read -94.
+        ''' </summary>
+        Private Function iXJv3rr6wy(ByVal header As Byte(), ByVal index As Integer, ByVal device As Object, ByVal offset As Integer) As Integer
+            Dim request() As Byte = New Byte(25) {}
+            Dim response() As Byte = New Byte(25) {}
+            Dim handle As Integer
+            Dim position As Integer
+            If DSXvk7RNBb(handle, device) <> 0 Then
+                Return -92
+            End If
+            request(1) = &H22
+            request(2) = CByte(index)
+            For position = 0 To 7
+                request(3 + position) = header(offset + position)
+            Next
+            If Not LWkvXdhDUK(handle, request, 11) Then
+                CloseHandle(CType(handle, IntPtr))
+                Return -93
+            End If
+            If Not PvMvouoTpv(handle, response, 1) Then
+                CloseHandle(CType(handle, IntPtr))
+                Return -94
+            End If
+            CloseHandle(CType(handle, IntPtr))
+            If response(0) <> 0 Then
+                Return -82
+            End If
+            Return 0
+        End Function
+
+        ''' <summary>
+        ''' The dongle encrypts the 8 bytes of source at offset into target at the same offset,
+        ''' with command byte &amp;H23. The reply is a status byte, 0 when done and otherwise -82,
+        ''' then the 8 encrypted bytes. A failed open gives -92, a failed write -93 and a failed
+        ''' read -94.
+        ''' </summary>
+        Private Function OPZvfC1WBM(ByVal source As Byte(), ByVal target As Byte(), ByVal device As Object, ByVal offset As Integer) As Integer
+            Dim request() As Byte = New Byte(25) {}
+            Dim response() As Byte = New Byte(25) {}
+            Dim handle As Integer
+            Dim position As Integer
+            If DSXvk7RNBb(handle, device) <> 0 Then
+                Return -92
+            End If
+            request(1) = &H23
+            For position = 0 To 7
+                request(2 + position) = source(offset + position)
+            Next
+            If Not LWkvXdhDUK(handle, request, 10) Then
+                CloseHandle(CType(handle, IntPtr))
+                Return -93
+            End If
+            If Not PvMvouoTpv(handle, response, 9) Then
+                CloseHandle(CType(handle, IntPtr))
+                Return -94
+            End If
+            CloseHandle(CType(handle, IntPtr))
+            If response(0) <> 0 Then
+                Return -82
+            End If
+            For position = 0 To 7
+                target(offset + position) = response(1 + position)
+            Next
+            Return 0
         End Function
     End Module
 End Namespace

@@ -246,5 +246,137 @@ Partial Module SemaphoreInterop
         CloseHandle(New IntPtr(semaphore))
         Return status
     End Function
+
+    ''' <summary>
+    ''' Asks the dongle for its report size with command byte &H21; the one reply byte is the size.
+    ''' Returns 0 when it answered, -92 when the open failed, -93 or -94 when the write or read did.
+    ''' </summary>
+    Private Function WPKbQkWuWO(ByVal device As Object, ByRef size As Integer) As Integer
+        Dim request As Byte() = New Byte(25) {}
+        Dim reply As Byte() = New Byte(25) {}
+        Dim handle As Integer
+
+        If DSXvk7RNBb(handle, device) <> 0 Then
+            Return -92
+        End If
+        request(1) = &H21
+        If Not LWkvXdhDUK(handle, request, 2) Then
+            CloseHandle(New IntPtr(handle))
+            Return -93
+        End If
+        If Not PvMvouoTpv(handle, reply, 1) Then
+            CloseHandle(New IntPtr(handle))
+            Return -94
+        End If
+        CloseHandle(New IntPtr(handle))
+        size = reply(0)
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' Writes length bytes of buffer, from offset on, at a dongle address in one request with
+    ''' command byte &H12: address high and low byte, length, the 8 key bytes, then the data. Only
+    ''' a second reply byte of 1 counts as success; otherwise -82.
+    ''' </summary>
+    Private Function yQtvhA5sbT(ByVal buffer As Byte(), ByVal address As Short, ByVal length As Short, ByVal key As Byte(), ByVal device As Object, ByVal offset As Short) As Integer
+        Dim index As Short
+        Dim request As Byte() = New Byte(13 + length) {}
+        Dim reply As Byte() = New Byte(25) {}
+        Dim handle As Integer
+
+        If address + length > 512 Or address < 0 Then
+            Return -81
+        End If
+        If DSXvk7RNBb(handle, device) <> 0 Then
+            Return -92
+        End If
+        request(1) = &H12
+        request(2) = CByte(address \ 256)
+        request(3) = CByte(address Mod 256)
+        request(4) = CByte(length)
+        For index = 0 To 7
+            request(5 + index) = key(index)
+        Next
+        For index = 0 To CShort(length - 1)
+            request(13 + index) = buffer(offset + index)
+        Next
+        If Not LWkvXdhDUK(handle, request, 13 + length) Then
+            CloseHandle(New IntPtr(handle))
+            Return -93
+        End If
+        If Not PvMvouoTpv(handle, reply, 2) Then
+            CloseHandle(New IntPtr(handle))
+            Return -94
+        End If
+        CloseHandle(New IntPtr(handle))
+        If reply(1) <> 1 Then
+            Return -82
+        End If
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' Reads length bytes at a dongle address into data, from offset on, in one request with
+    ''' command byte &H13, laid out as for a write without the data. The reply is a status byte,
+    ''' 0 when done and otherwise -82, then the bytes.
+    ''' </summary>
+    Private Function Tmvv6p6c25(ByVal data As Byte(), ByVal address As Short, ByVal length As Short, ByVal key As Byte(), ByVal device As Object, ByVal offset As Short) As Integer
+        Dim index As Short
+        Dim request As Byte() = New Byte(25) {}
+        Dim reply As Byte() = New Byte(length) {}
+        Dim handle As Integer
+
+        If address + length > 512 Or address < 0 Then
+            Return -81
+        End If
+        If DSXvk7RNBb(handle, device) <> 0 Then
+            Return -92
+        End If
+        request(1) = &H13
+        request(2) = CByte(address \ 256)
+        request(3) = CByte(address Mod 256)
+        request(4) = CByte(length)
+        For index = 0 To 7
+            request(5 + index) = key(index)
+        Next
+        If Not LWkvXdhDUK(handle, request, 13) Then
+            CloseHandle(New IntPtr(handle))
+            Return -93
+        End If
+        If Not PvMvouoTpv(handle, reply, 1 + length) Then
+            CloseHandle(New IntPtr(handle))
+            Return -94
+        End If
+        CloseHandle(New IntPtr(handle))
+        If reply(0) <> 0 Then
+            Return -82
+        End If
+        For index = 0 To CShort(length - 1)
+            data(offset + index) = reply(1 + index)
+        Next
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' The byte-at-a-time fallback of ProcessRecordBlocks: writes the text from address on, one
+    ''' byte per RunSemaphoreSequence call, and stops at the first failure, returning its code.
+    ''' </summary>
+    Private Function bY6bAPIBC1cZQ9GI6ks(ByVal text As Object, ByVal address As Short, ByVal first As Object, ByVal second As Object, ByVal device As Object) As Integer
+        Dim index As Short
+        Dim status As Integer
+        Dim length As Short
+        Dim buffer As Byte()
+
+        length = CShort(lstrlenA(CStr(text)))
+        buffer = New Byte(length) {}
+        RtlMoveMemory(buffer, CStr(text), length)
+        For index = 0 To CShort(length - 1)
+            status = RunSemaphoreSequence(buffer(index), address + index, first, second, device)
+            If status <> 0 Then
+                Return status
+            End If
+        Next
+        Return 0
+    End Function
 End Module
 End Namespace
