@@ -32,7 +32,7 @@ Public Class CommonMethod
     Dim OutlineHeight As Double = 0
 
     Public Shared Function EnableFlattern(swPart As PartDoc,
-                    Done As Boolean, swEnable As Boolean, Finalthickness As Double) As Boolean
+                    ByRef Done As Boolean, ByRef swEnable As Boolean, ByRef Finalthickness As Double) As Boolean
         Dim swFeature As Feature
         Dim swVBpartFD As SheetMetalFeatureData
         Dim boolstatus As Boolean
@@ -306,7 +306,7 @@ Public Class CommonMethod
         End If
     End Sub
 
-    Public Sub swGetvertex(swDrawing As DrawingDoc, myview As View, vertexPt() As Double, VertexObj() As Vertex)
+    Public Sub swGetvertex(swDrawing As DrawingDoc, myview As View, ByRef vertexPt() As Double, ByRef VertexObj() As Vertex)
         Dim pcCnt As Long    'Number of components in view
         Dim sCount As Long    'vertex Counter in current component
         Dim sVcnt As Integer    'Number of vertices in component

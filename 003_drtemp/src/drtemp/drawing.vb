@@ -388,8 +388,8 @@ Public Class drawing
     End Sub
 
 
-    Public Sub swGetvertex(ByVal swDrawing As SWW.DrawingDoc, ByVal myview As SWW.View, ByVal vertexPt() As Double, _
-    ByVal VertexObj() As SWW.Vertex)
+    Public Sub swGetvertex(ByVal swDrawing As SWW.DrawingDoc, ByVal myview As SWW.View, ByRef vertexPt() As Double, _
+    ByRef VertexObj() As SWW.Vertex)
 
         Dim swComp As SWW.Component2
         Dim vCompArray As Long
