@@ -2,12 +2,12 @@
 ' line and circle curves, components, and views that place them on the sheet.
 Namespace SolidWorks.Interop.sldworks
     Public MustInherit Class Entity
-        Friend Component As Component2
     End Class
 
     Public Class Vertex
         Inherits Entity
         Private ReadOnly point As Double()
+        Friend Component As Component2
         Friend ReadOnly Edges As New List(Of Edge)
 
         Public Sub New(x As Double, y As Double, z As Double)
@@ -188,7 +188,6 @@ Namespace SolidWorks.Interop.sldworks
 
         Public Function AddEdge(edge As Edge) As Edge
             Edges.Add(edge)
-            edge.Component = Me
             edge.GetStartVertex().Component = Me
             edge.GetEndVertex().Component = Me
             Return edge
