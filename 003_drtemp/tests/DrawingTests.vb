@@ -4,18 +4,19 @@ Public Class DrawingTests
     <Fact>
     Public Sub DimBoundaryAddsTheOverallWidthAndHeight()
         Dim s As New PlateSheet()
-        s.Outline(0, 0, 0.1, 0, 0.1, 0.06, 0, 0.06)
+        ' An L: the leftmost and rightmost vertices, (0, 0.07) and (0.09, 0.02), are not level.
+        s.Outline(0, 0, 0.09, 0, 0.09, 0.02, 0.02, 0.02, 0.02, 0.07, 0, 0.07)
 
         Call New drawing().DimBoundary(s.App, s.Drawing, s.View)
 
         Dim dims As List(Of DisplayDimension) = s.Drawing.Dimensions
         Assert.Equal(2, dims.Count)
-        Assert.Equal(0.1, dims(0).Value, 9)
-        Assert.Equal(0.25, dims(0).X, 9)
-        Assert.Equal(0.21, dims(0).Y, 9)
-        Assert.Equal(0.06, dims(1).Value, 9)
+        Assert.Equal(0.09, dims(0).Value, 9)
+        Assert.Equal(0.245, dims(0).X, 9)
+        Assert.Equal(0.22, dims(0).Y, 9)
+        Assert.Equal(0.07, dims(1).Value, 9)
         Assert.Equal(0.2, dims(1).X, 9)
-        Assert.Equal(0.18, dims(1).Y, 9)
+        Assert.Equal(0.185, dims(1).Y, 9)
     End Sub
 
     <Fact>

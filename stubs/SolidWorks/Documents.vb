@@ -66,10 +66,12 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         ''' <summary>
-        ''' Measures the two selected items: two points, their distance; a point and a line, the
-        ''' point's distance to the line; two parallel lines, their distance; two other lines,
-        ''' the angle between them, in radians. Horizontal takes the x distance of their first
-        ''' points. Nothing when the selection is not two such items.
+        ''' Measures the two selected items: two points, their x distance when the text's x lies
+        ''' strictly between theirs and its y does not, their y distance the other way round, else
+        ''' their straight distance; a point and a line, the point's distance to the line; two
+        ''' parallel lines, their distance; two other lines, the angle between them, in radians.
+        ''' Horizontal takes the x distance of their first points. Nothing when the selection is
+        ''' not two such items.
         ''' </summary>
         Private Function AddMeasured(x As Double, y As Double, horizontal As Boolean) As DisplayDimension
             If Selection.Count <> 2 Then Return Nothing
@@ -84,7 +86,14 @@ Namespace SolidWorks.Interop.sldworks
             If horizontal Then
                 value = Math.Abs(b(0) - a(0))
             ElseIf b.Length = 2 Then
-                value = Math.Sqrt((b(0) - a(0)) ^ 2 + (b(1) - a(1)) ^ 2)
+                Dim acrossX As Boolean = Plane.Between(x, a(0), b(0)), acrossY As Boolean = Plane.Between(y, a(1), b(1))
+                If acrossX And Not acrossY Then
+                    value = Math.Abs(b(0) - a(0))
+                ElseIf acrossY And Not acrossX Then
+                    value = Math.Abs(b(1) - a(1))
+                Else
+                    value = Math.Sqrt((b(0) - a(0)) ^ 2 + (b(1) - a(1)) ^ 2)
+                End If
             ElseIf a.Length = 2 Then
                 value = Plane.Distance(a(0), a(1), b)
             Else
@@ -119,6 +128,10 @@ Namespace SolidWorks.Interop.sldworks
 
     ''' <summary>Plane geometry on sheet coordinates; a line is {x1, y1, x2, y2}.</summary>
     Friend Module Plane
+        Function Between(v As Double, p As Double, q As Double) As Boolean
+            Return Math.Min(p, q) < v And v < Math.Max(p, q)
+        End Function
+
         Function Crossing(l1 As Double(), l2 As Double()) As Double()
             Dim d1x As Double = l1(2) - l1(0), d1y As Double = l1(3) - l1(1)
             Dim d2x As Double = l2(2) - l2(0), d2y As Double = l2(3) - l2(1)
