@@ -1277,15 +1277,15 @@ Public Class WelvaVio
 
     ''' <summary>
     ''' True when any element of A is the same object as any element of B, compared by reference
-    ''' with Is. Both arrays must be dimensioned. Two arrays whose slots are all Nothing also count
-    ''' as sharing, since Nothing Is Nothing is True.
+    ''' with Is. Both arrays must be dimensioned. Empty slots are not shared elements, so two
+    ''' arrays holding only Nothing do not count as sharing.
     ''' </summary>
     Function HaveSameElement(A() As Edge, B() As Edge) As Boolean
         HaveSameElement = False
         Dim i As Integer, j As Integer
         For i = 0 To UBound(A)
             For j = 0 To UBound(B)
-                If A(i) Is B(j) Then
+                If A(i) Is B(j) And Not A(i) Is Nothing Then
                     HaveSameElement = True
                     Exit Function
                 End If

@@ -93,6 +93,24 @@ Public Class BendDimensionTests
     End Sub
 
     <Fact>
+    Public Sub UnrelatedBendsMissingTheSameLineGetNoDimensionBetweenThem()
+        ' Two separate L brackets side by side, each without the inner line of its bottom flange.
+        Dim s As New SheetBuilder()
+        For Each dx As Double In {0, 0.1}
+            s.Line(dx, 0.004, dx, 0.03)
+            s.Line(dx + 0.002, 0.004, dx + 0.002, 0.03)
+            s.Line(dx, 0.03, dx + 0.002, 0.03)
+            s.Arc(dx + 0.004, 0.004, dx, 0.004, dx + 0.004, 0)
+            s.Arc(dx + 0.004, 0.004, dx + 0.002, 0.004, dx + 0.004, 0.002)
+            s.Line(dx + 0.004, 0, dx + 0.03, 0)
+        Next
+
+        Run(s)
+
+        Assert.Empty(s.Drawing.Dimensions)
+    End Sub
+
+    <Fact>
     Public Sub TellsTheUserWhatIsMissingAndAddsNothing()
         Dim s As New SheetBuilder()
         s.App.ActiveDoc = Nothing
