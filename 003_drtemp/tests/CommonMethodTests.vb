@@ -36,6 +36,17 @@ Public Class CommonMethodTests
     End Sub
 
     <Fact>
+    Public Sub AutoDimensionOutlineFromInternetReportsAPartAsItDoesNoDocument()
+        ' Both end at the same message box, which throws where there is no display.
+        Dim app As New SldWorks()
+        Dim noDocument As Exception = Record.Exception(Sub() CommonMethod.AutoDimensionOutlineFromInternet(app))
+        app.ActiveDoc = New PartDoc()
+        Dim part As Exception = Record.Exception(Sub() CommonMethod.AutoDimensionOutlineFromInternet(app))
+
+        Assert.Equal(noDocument?.GetType(), part?.GetType())
+    End Sub
+
+    <Fact>
     Public Sub EnableFlatternReportsAPartWithoutSheetMetal()
         Dim part As New PartDoc()
         part.AddFeature(New Feature("Boss-Extrude1", "Extrusion"))

@@ -65,15 +65,19 @@ Namespace SolidWorks.Interop.sldworks
             Return AddMeasured(x, y, True)
         End Function
 
+        Public Function AddVerticalDimension2(x As Double, y As Double, z As Double) As DisplayDimension
+            Return AddMeasured(x, y, False, True)
+        End Function
+
         ''' <summary>
         ''' Measures the two selected items: two points, their x distance when the text's x lies
         ''' strictly between theirs and its y does not, their y distance the other way round, else
         ''' their straight distance; a point and a line, the point's distance to the line; two
         ''' parallel lines, their distance; two other lines, the angle between them, in radians.
-        ''' Horizontal takes the x distance of their first points. Nothing when the selection is
-        ''' not two such items.
+        ''' Horizontal takes the x distance of their first points, vertical their y distance.
+        ''' Nothing when the selection is not two such items.
         ''' </summary>
-        Private Function AddMeasured(x As Double, y As Double, horizontal As Boolean) As DisplayDimension
+        Private Function AddMeasured(x As Double, y As Double, horizontal As Boolean, Optional vertical As Boolean = False) As DisplayDimension
             If Selection.Count <> 2 Then Return Nothing
             Dim a As Double() = SheetGeometry(Selection(0)), b As Double() = SheetGeometry(Selection(1))
             If a Is Nothing Or b Is Nothing Then Return Nothing
@@ -85,6 +89,8 @@ Namespace SolidWorks.Interop.sldworks
             Dim value As Double, isAngle As Boolean = False
             If horizontal Then
                 value = Math.Abs(b(0) - a(0))
+            ElseIf vertical Then
+                value = Math.Abs(b(1) - a(1))
             ElseIf b.Length = 2 Then
                 Dim acrossX As Boolean = Plane.Between(x, a(0), b(0)), acrossY As Boolean = Plane.Between(y, a(1), b(1))
                 If acrossX And Not acrossY Then

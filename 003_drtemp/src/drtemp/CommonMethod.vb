@@ -153,8 +153,8 @@ Public Class CommonMethod
         Dim swDispDim As DisplayDimension
 
         swModel = swApp.ActiveDoc
-        swDraw = swModel
-        If swModel Is Nothing Then
+        swDraw = TryCast(swModel, DrawingDoc)
+        If swDraw Is Nothing Then
             MsgBox(GetText(302), MsgBoxStyle.OkOnly)
             Exit Sub
         End If
@@ -186,6 +186,10 @@ Public Class CommonMethod
                 nMinX = 0
                 nMaxY = 0
                 nMinY = 0
+                swMaxYEdge = Nothing
+                swMinYEdge = Nothing
+                swMaxXEdge = Nothing
+                swMinXEdge = Nothing
 
                 For i = 0 To UBound(vEdgeArr)
                     vEdge = vEdgeArr(i)
@@ -266,7 +270,7 @@ Public Class CommonMethod
                 ' up. The extreme vertical edges are dimensioned centred at the top edge.
                 bRet = swView.SelectEntity(swMaxYEdge, False)
                 bRet = swView.SelectEntity(swMinYEdge, True)
-                swDispDim = swModel.AddHorizontalDimension2(vOutline(0), (vOutline(1) + vOutline(3)) / 2, 0)
+                swDispDim = swModel.AddVerticalDimension2(vOutline(0), (vOutline(1) + vOutline(3)) / 2, 0)
                 swModel.ClearSelection2(True)
 
                 bRet = swView.SelectEntity(swMaxXEdge, False)
