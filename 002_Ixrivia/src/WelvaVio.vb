@@ -37,9 +37,6 @@ Public Class WelvaVio
             Exit Sub
         End If
 
-        swModel = CType(swApp.ActiveDoc, ModelDoc2)
-        Dim swDrwingDoc As DrawingDoc = swModel
-        swModel = swApp.ActiveDoc
         ' The document type check above is what makes this cast to DrawingDoc valid.
         swDrawing = swModel
         Dim swView As View
@@ -60,7 +57,6 @@ Public Class WelvaVio
             Exit Sub
         End If
 
-        Dim visibleComps = swView.GetVisibleComponents()
         swModel.ClearSelection2(True)
 
         BendDimension(swView)
@@ -75,40 +71,25 @@ Public Class WelvaVio
     Public Function BendDimension(drView As View) As Boolean
         ' Reset on every run; slot 0 stays Nothing until a line is found.
         ReDim visibleLineEdge(0)
-        Dim swselect As SelectionMgr
-        Dim i As Long, Vt As Long, modelNumber As Long
+        Dim i As Long, Vt As Long, componentCount As Long
         Dim k As Integer, Z As Integer
-        Dim arcEdgek() As Edge = Nothing
+        Dim arcEdges() As Edge = Nothing
         Dim bigCircles() As Edge = Nothing
         Dim smallCircles() As Edge = Nothing
         Dim bArcFound As Boolean
         Dim swComp As Component2
-        Dim swSelData As SelectData
         Dim swEdge As Edge
         Dim visibleComps As Object
-        Dim vEdgesVC As Object
         Dim visibleEntities As Object
         Dim visibleSilhouettes As Object
 
-        Dim linePAS As Double
-        Dim linePAE As Double
-
-        Dim lineStartPA As Object
-        Dim lineEndPA As Object
-
-        Dim bIsClosed As Boolean
-        Dim bIsPeriodic As Boolean
-
         Dim swSEdge As SilhouetteEdge
-        Dim linePtStart As MathPoint
-        Dim lineEndPt As MathPoint
 
         Dim swCurve As Curve
 
-        swselect = swModel.SelectionManager
-        modelNumber = drView.GetVisibleComponentCount()
+        componentCount = drView.GetVisibleComponentCount()
 
-        If modelNumber = 0 Then
+        If componentCount = 0 Then
             Exit Function
         End If
         visibleComps = drView.GetVisibleComponents
@@ -117,8 +98,6 @@ Public Class WelvaVio
             swModel.ClearSelection2(True)
             swComp = visibleComps(i)
             visibleEntities = drView.GetVisibleEntities2(swComp, swViewEntityType_e.swViewEntityType_Edge)
-            swSelData = swselect.CreateSelectData
-            swSelData.View = drView
 
             '获取可见边线
             If IsNothing(visibleEntities) Then
@@ -134,25 +113,20 @@ Public Class WelvaVio
                 ' All circular edges are kept, full circles included; ArcFilter2 drops the full
                 ' circles later.
                 If swCurve.IsCircle Then
-                    vEdgesVC = swCurve.CircleParams
-                    ReDim Preserve arcEdgek(k)
+                    ReDim Preserve arcEdges(k)
 
-                    arcEdgek(k) = swEdge
+                    arcEdges(k) = swEdge
                     k = k + 1
                 ElseIf swCurve.IsLine Then
-                    vEdgesVC = swCurve.CircleParams
                     ReDim Preserve visibleLineEdge(Z)
                     visibleLineEdge(Z) = swEdge
                     Z = Z + 1
-                    swCurve.GetEndParams(linePAS, linePAE, bIsClosed, bIsPeriodic)
-                    lineStartPA = swCurve.Evaluate(linePAS)
-                    lineEndPA = swCurve.Evaluate(linePAE)
                 End If
 
             Next
 
             '获取可见的轮廓边线
-            visibleSilhouettes = drView.GetVisibleEntities2(swComp, 4)
+            visibleSilhouettes = drView.GetVisibleEntities2(swComp, swViewEntityType_e.swViewEntityType_SilhouetteEdge)
             If IsNothing(visibleSilhouettes) Then
                 Continue For
             End If
@@ -160,9 +134,6 @@ Public Class WelvaVio
                 swSEdge = visibleSilhouettes(Vt)
                 swCurve = swSEdge.GetCurve
                 If swCurve.IsLine Then
-                    linePtStart = swSEdge.GetStartPoint
-                    lineEndPt = swSEdge.GetEndPoint
-
                     ReDim Preserve visibleLineEdge(Z)
                     visibleLineEdge(Z) = swEdge
                     Z = Z + 1
@@ -171,10 +142,10 @@ Public Class WelvaVio
 
         Next
 
-        ' arcEdgek is still Nothing when no circle was seen, and UBound inside ArcFilter2 would
+        ' arcEdges is still Nothing when no circle was seen, and UBound inside ArcFilter2 would
         ' fail on it.
         If k > 0 Then
-            bArcFound = ArcFilter2(arcEdgek, bigCircles, smallCircles)
+            bArcFound = ArcFilter2(arcEdges, bigCircles, smallCircles)
         End If
         ' Without a pair, bigCircles is Nothing, so SortArc2 must not run.
         If bArcFound Then

@@ -263,13 +263,9 @@ Namespace SolidWorks.Interop.sldworks
     End Class
 
     Public Class SelectionMgr
-        Public Function CreateSelectData() As SelectData
-            Return New SelectData()
-        End Function
     End Class
 
     Public Class SelectData
-        Public Property View As View
     End Class
 
     Public Class SketchManager

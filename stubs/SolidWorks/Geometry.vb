@@ -170,14 +170,6 @@ Namespace SolidWorks.Interop.sldworks
         Public Function GetCurve() As Curve
             Return New Curve(startPoint, endPoint)
         End Function
-
-        Public Function GetStartPoint() As MathPoint
-            Return New MathPoint(startPoint)
-        End Function
-
-        Public Function GetEndPoint() As MathPoint
-            Return New MathPoint(endPoint)
-        End Function
     End Class
 
     ''' <summary>A body shown in a view: its edges (and so their vertices) and silhouette edges.</summary>
