@@ -251,11 +251,6 @@ Public Class WelvaVio
         Dim swDisplayDim As DisplayDimension
         Dim i As Integer, j As Integer
 
-        Dim vertexIndex(UBound(bigCircles)) As Integer
-        For i = 0 To UBound(bigCircles)
-            vertexIndex(i) = 0
-        Next
-
         Dim Xc As Double, Yc As Double, Zc As Double
         Dim Xm1 As Double, Ym1 As Double, Zm1 As Double
         Dim Xm2 As Double, Ym2 As Double, Zm2 As Double
@@ -263,19 +258,16 @@ Public Class WelvaVio
         '第一个圆弧对的信息
         Dim swcircleVertex() As Vertex
         Dim Xeval() As Double, Yeval() As Double, Zeval() As Double
-        Dim bTangent As Boolean
-        Dim bUseInfo1() As Edge, bUseInfo2() As Edge, bUseInfo3() As Edge, bUseInfo4() As Edge
+        Dim bRightAngle As Boolean
+        Dim innerStartLines() As Edge, outerStartLines() As Edge, innerEndLines() As Edge, outerEndLines() As Edge
         Dim swSketchPoint As SketchPoint
 
         '第二个圆弧对的信息
         Dim swcircleVertex2() As Vertex
         Dim Xeval2() As Double, Yeval2() As Double, Zeval2() As Double
-        Dim bTangent2 As Boolean
-        Dim bUseInfo11() As Edge, bUseInfo22() As Edge, bUseInfo33() As Edge, bUseInfo44() As Edge
+        Dim bRightAngle2 As Boolean
+        Dim innerStartLines2() As Edge, outerStartLines2() As Edge, innerEndLines2() As Edge, outerEndLines2() As Edge
         Dim swSketchPoint2 As SketchPoint
-
-        Dim objVertex As Object
-        Dim objInfo1 As Object, objInfo2 As Object, objInfo3 As Object, objInfo4 As Object
 
         ' 1.获取小圆与大圆的顶点与相切边线
         Dim vertexList As Object = New Object(UBound(bigCircles)) {}
@@ -291,24 +283,23 @@ Public Class WelvaVio
 
         For i = 0 To UBound(bigCircles)
 
-            GetVertexDetails3(bigCircles(i), smallCircles(i), swcircleVertex, Xeval, Yeval, Zeval, bTangent, bUseInfo1, bUseInfo2, bUseInfo3, bUseInfo4, swSketchPoint, swview)
-            tangentList0(i) = bUseInfo1
-            tangentList1(i) = bUseInfo2
-            tangentList2(i) = bUseInfo3
-            tangentList3(i) = bUseInfo4
+            GetVertexDetails3(bigCircles(i), smallCircles(i), swcircleVertex, Xeval, Yeval, Zeval, bRightAngle, innerStartLines, outerStartLines, innerEndLines, outerEndLines, swSketchPoint, swview)
+            tangentList0(i) = innerStartLines
+            tangentList1(i) = outerStartLines
+            tangentList2(i) = innerEndLines
+            tangentList3(i) = outerEndLines
             xevalList(i) = Xeval
             yevalList(i) = Yeval
             zevalList(i) = Zeval
-            angle90List(i) = bTangent
+            angle90List(i) = bRightAngle
             sketchPointList(i) = swSketchPoint
 
             vertexList(i) = swcircleVertex
-            sketchPointList(i) = swSketchPoint
 
             ' Only bends that are not 90 degrees and have lines at both inner arc ends get this
             ' dimension. The text goes 0.015 from the inner arc's chord, on the side away from the
             ' outer arc's chord.
-            If Not bTangent And bUseInfo1(0) IsNot Nothing And bUseInfo3(0) IsNot Nothing Then
+            If Not bRightAngle And innerStartLines(0) IsNot Nothing And innerEndLines(0) IsNot Nothing Then
 
                 bResult = CaculateDimPos3(Xeval(0), Yeval(0), Zeval(0), Xeval(2), Yeval(2), Zeval(2), _
                                           Xeval(1), Yeval(1), Zeval(1), Xeval(3), Yeval(3), Zeval(3), _
@@ -317,8 +308,8 @@ Public Class WelvaVio
                 ' before the two lines are picked.
                 swModel.ClearSelection2(True)
 
-                bResult = swview.SelectEntity(bUseInfo1(0), True)
-                bResult = swview.SelectEntity(bUseInfo3(0), True)
+                bResult = swview.SelectEntity(innerStartLines(0), True)
+                bResult = swview.SelectEntity(innerEndLines(0), True)
 
                 swDisplayDim = swModel.AddDimension2(Xc, Yc, 0)
                 ' A failed dimension leaves the lines selected; clearing keeps them out of the
@@ -344,8 +335,7 @@ Public Class WelvaVio
             otherEdges.Add(Nothing)
             usedEntity.Add(Nothing)
             usedSketchPoint.Add(Nothing)
-            Dim used111 As New List(Of Boolean) From {False, False, False, False}
-            usedSide.Add(used111)
+            usedSide.Add(New List(Of Boolean) From {False, False, False, False})
         Next
 
         ' Each unordered pair of bends is visited once, with i before j.
@@ -353,39 +343,29 @@ Public Class WelvaVio
 
             If Not bigCircles(i) Is Nothing Then
 
-                objVertex = vertexList(i)
-                swcircleVertex = objVertex
+                swcircleVertex = vertexList(i)
                 Xeval = xevalList(i)
                 Yeval = yevalList(i)
                 Zeval = zevalList(i)
-                objInfo1 = tangentList0(i)
-                bUseInfo1 = objInfo1
-                objInfo2 = tangentList1(i)
-                bUseInfo2 = objInfo2
-                objInfo3 = tangentList2(i)
-                bUseInfo3 = objInfo3
-                objInfo4 = tangentList3(i)
-                bUseInfo4 = objInfo4
-                bTangent = angle90List(i)
+                innerStartLines = tangentList0(i)
+                outerStartLines = tangentList1(i)
+                innerEndLines = tangentList2(i)
+                outerEndLines = tangentList3(i)
+                bRightAngle = angle90List(i)
                 swSketchPoint = sketchPointList(i)
 
                 If Not bigCircles(i) Is Nothing Then
                     For j = i + 1 To UBound(bigCircles)
                         If Not bigCircles(j) Is Nothing Then
-                            objVertex = vertexList(j)
-                            swcircleVertex2 = objVertex
+                            swcircleVertex2 = vertexList(j)
                             Xeval2 = xevalList(j)
                             Yeval2 = yevalList(j)
                             Zeval2 = zevalList(j)
-                            objInfo1 = tangentList0(j)
-                            bUseInfo11 = objInfo1
-                            objInfo2 = tangentList1(j)
-                            bUseInfo22 = objInfo2
-                            objInfo3 = tangentList2(j)
-                            bUseInfo33 = objInfo3
-                            objInfo4 = tangentList3(j)
-                            bUseInfo44 = objInfo4
-                            bTangent2 = angle90List(j)
+                            innerStartLines2 = tangentList0(j)
+                            outerStartLines2 = tangentList1(j)
+                            innerEndLines2 = tangentList2(j)
+                            outerEndLines2 = tangentList3(j)
+                            bRightAngle2 = angle90List(j)
                             swSketchPoint2 = sketchPointList(j)
 
                             If Not bigCircles(j) Is Nothing Then
@@ -396,30 +376,28 @@ Public Class WelvaVio
                                 Dim b13 As Boolean, b14 As Boolean, b15 As Boolean, b16 As Boolean
 
                                 '条件结构
-                                b1 = HaveSameElement(bUseInfo1, bUseInfo11)
-                                b2 = HaveSameElement(bUseInfo2, bUseInfo22)
-                                b3 = HaveSameElement(bUseInfo1, bUseInfo22)
-                                b4 = HaveSameElement(bUseInfo2, bUseInfo11)
-                                b5 = HaveSameElement(bUseInfo1, bUseInfo44)
-                                b6 = HaveSameElement(bUseInfo2, bUseInfo33)
-                                b7 = HaveSameElement(bUseInfo1, bUseInfo33)
-                                b8 = HaveSameElement(bUseInfo2, bUseInfo44)
-                                b9 = HaveSameElement(bUseInfo3, bUseInfo22)
-                                b10 = HaveSameElement(bUseInfo4, bUseInfo11)
-                                b11 = HaveSameElement(bUseInfo3, bUseInfo11)
-                                b12 = HaveSameElement(bUseInfo4, bUseInfo22)
-                                b13 = HaveSameElement(bUseInfo3, bUseInfo33)
-                                b14 = HaveSameElement(bUseInfo4, bUseInfo44)
-                                b15 = HaveSameElement(bUseInfo3, bUseInfo44)
-                                b16 = HaveSameElement(bUseInfo4, bUseInfo33)
+                                b1 = HaveSameElement(innerStartLines, innerStartLines2)
+                                b2 = HaveSameElement(outerStartLines, outerStartLines2)
+                                b3 = HaveSameElement(innerStartLines, outerStartLines2)
+                                b4 = HaveSameElement(outerStartLines, innerStartLines2)
+                                b5 = HaveSameElement(innerStartLines, outerEndLines2)
+                                b6 = HaveSameElement(outerStartLines, innerEndLines2)
+                                b7 = HaveSameElement(innerStartLines, innerEndLines2)
+                                b8 = HaveSameElement(outerStartLines, outerEndLines2)
+                                b9 = HaveSameElement(innerEndLines, outerStartLines2)
+                                b10 = HaveSameElement(outerEndLines, innerStartLines2)
+                                b11 = HaveSameElement(innerEndLines, innerStartLines2)
+                                b12 = HaveSameElement(outerEndLines, outerStartLines2)
+                                b13 = HaveSameElement(innerEndLines, innerEndLines2)
+                                b14 = HaveSameElement(outerEndLines, outerEndLines2)
+                                b15 = HaveSameElement(innerEndLines, outerEndLines2)
+                                b16 = HaveSameElement(outerEndLines, innerEndLines2)
 
                                 ' Straight matches pair point 0 with point 0 and 1 with 1. Crossed
                                 ' matches pair 0 with 1, since the flange may meet the other
                                 ' bend's opposite arc. The two midpoints are candidate positions,
                                 ' and CompareDimPos picks one.
                                 If b1 Or b2 Or (b3 Or b4) Then
-                                    vertexIndex(i) = 1 + vertexIndex(1)
-                                    vertexIndex(j) = 1 + vertexIndex(1)
                                     '求两个点之间的中点，取较合适的点为标注位置
                                     If b1 Or b2 Then
                                         bResult = CaculateDimPos(Xeval(0), Yeval(0), Zeval(0), Xeval2(0), Yeval2(0), Zeval2(0), swview, Xm1, Ym1, Zm1)
@@ -436,16 +414,16 @@ Public Class WelvaVio
                                     ' Each bend is measured from the side away from the shared
                                     ' flange. For a 90 degree bend that is the outer arc line on
                                     ' that side; for any other bend it is the helper point.
-                                    If bTangent And bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo4(0), True)
-                                        bResult = swview.SelectEntity(bUseInfo44(0), True)
-                                    ElseIf bTangent And Not bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo4(0), True)
+                                    If bRightAngle And bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerEndLines(0), True)
+                                        bResult = swview.SelectEntity(outerEndLines2(0), True)
+                                    ElseIf bRightAngle And Not bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerEndLines(0), True)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
-                                    ElseIf Not bTangent And bTangent2 Then
+                                    ElseIf Not bRightAngle And bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
-                                        bResult = swview.SelectEntity(bUseInfo44(0), True)
-                                    ElseIf Not bTangent And Not bTangent2 Then
+                                        bResult = swview.SelectEntity(outerEndLines2(0), True)
+                                    ElseIf Not bRightAngle And Not bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
                                     End If
@@ -467,10 +445,10 @@ Public Class WelvaVio
                                             usedEntity(i) = Nothing
                                             usedSketchPoint(i) = Nothing
                                         Else
-                                            usedEdges(i) = bUseInfo2
-                                            otherEdges(i) = bUseInfo4
-                                            If bTangent = True Then
-                                                usedEntity(i) = bUseInfo2(0)
+                                            usedEdges(i) = outerStartLines
+                                            otherEdges(i) = outerEndLines
+                                            If bRightAngle = True Then
+                                                usedEntity(i) = outerStartLines(0)
                                             Else
                                                 usedSketchPoint(i) = swSketchPoint
                                             End If
@@ -481,10 +459,10 @@ Public Class WelvaVio
                                             usedEdges(j) = Nothing
                                             usedEntity(j) = Nothing
                                         Else
-                                            usedEdges(j) = bUseInfo22
-                                            otherEdges(j) = bUseInfo44
-                                            If bTangent2 = True Then
-                                                usedEntity(j) = bUseInfo22(0)
+                                            usedEdges(j) = outerStartLines2
+                                            otherEdges(j) = outerEndLines2
+                                            If bRightAngle2 = True Then
+                                                usedEntity(j) = outerStartLines2(0)
                                             Else
                                                 usedSketchPoint(j) = swSketchPoint2
                                             End If
@@ -493,8 +471,6 @@ Public Class WelvaVio
                                 End If
 
                                 If b9 Or b10 Or (b11 Or b12) Then
-                                    vertexIndex(i) = 1 + vertexIndex(1)
-                                    vertexIndex(j) = 1 + vertexIndex(1)
                                     If b9 Or b10 Then
                                         bResult = CaculateDimPos(Xeval(2), Yeval(2), Zeval(2), Xeval2(1), Yeval2(1), Zeval2(1), swview, Xm1, Ym1, Zm1)
                                         bResult = CaculateDimPos(Xeval(3), Yeval(3), Zeval(3), Xeval2(0), Yeval2(0), Zeval2(0), swview, Xm2, Ym2, Zm2)
@@ -505,16 +481,16 @@ Public Class WelvaVio
                                     bResult = CompareDimPos(Xm1, Ym1, Xm2, Ym2, Xc, Yc)
 
                                     swModel.ClearSelection2(True)
-                                    If bTangent And bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo2(0), True)
-                                        bResult = swview.SelectEntity(bUseInfo44(0), True)
-                                    ElseIf bTangent And Not bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo2(0), True)
+                                    If bRightAngle And bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerStartLines(0), True)
+                                        bResult = swview.SelectEntity(outerEndLines2(0), True)
+                                    ElseIf bRightAngle And Not bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerStartLines(0), True)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
-                                    ElseIf Not bTangent And bTangent2 Then
+                                    ElseIf Not bRightAngle And bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
-                                        bResult = swview.SelectEntity(bUseInfo44(0), True)
-                                    ElseIf Not bTangent And Not bTangent2 Then
+                                        bResult = swview.SelectEntity(outerEndLines2(0), True)
+                                    ElseIf Not bRightAngle And Not bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
                                     End If
@@ -530,10 +506,10 @@ Public Class WelvaVio
                                             usedEntity(i) = Nothing
                                             usedSketchPoint(i) = Nothing
                                         Else
-                                            usedEdges(i) = bUseInfo4
-                                            otherEdges(i) = bUseInfo2
-                                            If bTangent = True Then
-                                                usedEntity(i) = bUseInfo4(0)
+                                            usedEdges(i) = outerEndLines
+                                            otherEdges(i) = outerStartLines
+                                            If bRightAngle = True Then
+                                                usedEntity(i) = outerEndLines(0)
                                             Else
                                                 usedSketchPoint(i) = swSketchPoint
                                             End If
@@ -544,10 +520,10 @@ Public Class WelvaVio
                                             usedEdges(j) = Nothing
                                             usedEntity(j) = Nothing
                                         Else
-                                            usedEdges(j) = bUseInfo22
-                                            otherEdges(j) = bUseInfo44
-                                            If bTangent2 = True Then
-                                                usedEntity(j) = bUseInfo22(0)
+                                            usedEdges(j) = outerStartLines2
+                                            otherEdges(j) = outerEndLines2
+                                            If bRightAngle2 = True Then
+                                                usedEntity(j) = outerStartLines2(0)
                                             Else
                                                 usedSketchPoint(j) = swSketchPoint2
                                             End If
@@ -558,8 +534,6 @@ Public Class WelvaVio
 
                                 ' second circle
                                 If b5 Or b6 Or (b7 Or b8) Then
-                                    vertexIndex(i) = 1 + vertexIndex(1)
-                                    vertexIndex(j) = 1 + vertexIndex(1)
                                     If b5 Or b6 Then
                                         bResult = CaculateDimPos(Xeval(0), Yeval(0), Zeval(0), Xeval2(3), Yeval2(3), Zeval2(3), swview, Xm1, Ym1, Zm1)
                                         bResult = CaculateDimPos(Xeval(1), Yeval(1), Zeval(1), Xeval2(2), Yeval2(2), Zeval2(2), swview, Xm2, Ym2, Zm2)
@@ -569,16 +543,16 @@ Public Class WelvaVio
                                     End If
                                     bResult = CompareDimPos(Xm1, Ym1, Xm2, Ym2, Xc, Yc)
                                     swModel.ClearSelection2(True)
-                                    If bTangent And bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo4(0), True)
-                                        bResult = swview.SelectEntity(bUseInfo22(0), True)
-                                    ElseIf bTangent And Not bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo4(0), True)
+                                    If bRightAngle And bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerEndLines(0), True)
+                                        bResult = swview.SelectEntity(outerStartLines2(0), True)
+                                    ElseIf bRightAngle And Not bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerEndLines(0), True)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
-                                    ElseIf Not bTangent And bTangent2 Then
+                                    ElseIf Not bRightAngle And bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
-                                        bResult = swview.SelectEntity(bUseInfo22(0), True)
-                                    ElseIf Not bTangent And Not bTangent2 Then
+                                        bResult = swview.SelectEntity(outerStartLines2(0), True)
+                                    ElseIf Not bRightAngle And Not bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
                                     End If
@@ -594,10 +568,10 @@ Public Class WelvaVio
                                             usedEntity(i) = Nothing
                                             usedSketchPoint(i) = Nothing
                                         Else
-                                            usedEdges(i) = bUseInfo2
-                                            otherEdges(i) = bUseInfo4
-                                            If bTangent = True Then
-                                                usedEntity(i) = bUseInfo2(0)
+                                            usedEdges(i) = outerStartLines
+                                            otherEdges(i) = outerEndLines
+                                            If bRightAngle = True Then
+                                                usedEntity(i) = outerStartLines(0)
                                             Else
                                                 usedSketchPoint(i) = swSketchPoint
                                             End If
@@ -608,10 +582,10 @@ Public Class WelvaVio
                                             usedEdges(j) = Nothing
                                             usedEntity(j) = Nothing
                                         Else
-                                            usedEdges(j) = bUseInfo44
-                                            otherEdges(j) = bUseInfo22
-                                            If bTangent2 = True Then
-                                                usedEntity(j) = bUseInfo44(0)
+                                            usedEdges(j) = outerEndLines2
+                                            otherEdges(j) = outerStartLines2
+                                            If bRightAngle2 = True Then
+                                                usedEntity(j) = outerEndLines2(0)
                                             Else
                                                 usedSketchPoint(j) = swSketchPoint2
                                             End If
@@ -622,8 +596,6 @@ Public Class WelvaVio
 
                                 ' first Circle  C2
                                 If b13 Or b14 Or (b15 Or b16) Then
-                                    vertexIndex(i) = 1 + vertexIndex(1)
-                                    vertexIndex(j) = 1 + vertexIndex(1)
                                     If b13 Or b14 Then
                                         bResult = CaculateDimPos(Xeval(2), Yeval(2), Zeval(2), Xeval2(2), Yeval2(2), Zeval2(2), swview, Xm1, Ym1, Zm1)
                                         bResult = CaculateDimPos(Xeval(3), Yeval(3), Zeval(3), Xeval2(3), Yeval2(3), Zeval2(3), swview, Xm2, Ym2, Zm2)
@@ -633,16 +605,16 @@ Public Class WelvaVio
                                     End If
                                     bResult = CompareDimPos(Xm1, Ym1, Xm2, Ym2, Xc, Yc)
                                     swModel.ClearSelection2(True)
-                                    If bTangent And bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo2(0), True)
-                                        bResult = swview.SelectEntity(bUseInfo22(0), True)
-                                    ElseIf bTangent And Not bTangent2 Then
-                                        bResult = swview.SelectEntity(bUseInfo2(0), True)
+                                    If bRightAngle And bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerStartLines(0), True)
+                                        bResult = swview.SelectEntity(outerStartLines2(0), True)
+                                    ElseIf bRightAngle And Not bRightAngle2 Then
+                                        bResult = swview.SelectEntity(outerStartLines(0), True)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
-                                    ElseIf Not bTangent And bTangent2 Then
+                                    ElseIf Not bRightAngle And bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
-                                        bResult = swview.SelectEntity(bUseInfo22(0), True)
-                                    ElseIf Not bTangent And Not bTangent2 Then
+                                        bResult = swview.SelectEntity(outerStartLines2(0), True)
+                                    ElseIf Not bRightAngle And Not bRightAngle2 Then
                                         bResult = swSketchPoint.Select4(True, Nothing)
                                         bResult = swSketchPoint2.Select4(True, Nothing)
                                     End If
@@ -659,10 +631,10 @@ Public Class WelvaVio
                                             usedEntity(i) = Nothing
                                             usedSketchPoint(i) = Nothing
                                         Else
-                                            usedEdges(i) = bUseInfo4
-                                            otherEdges(i) = bUseInfo2
-                                            If bTangent = True Then
-                                                usedEntity(i) = bUseInfo4(0)
+                                            usedEdges(i) = outerEndLines
+                                            otherEdges(i) = outerStartLines
+                                            If bRightAngle = True Then
+                                                usedEntity(i) = outerEndLines(0)
                                             Else
                                                 usedSketchPoint(i) = swSketchPoint
                                             End If
@@ -673,10 +645,10 @@ Public Class WelvaVio
                                             usedEdges(j) = Nothing
                                             usedEntity(j) = Nothing
                                         Else
-                                            usedEdges(j) = bUseInfo44
-                                            otherEdges(j) = bUseInfo22
-                                            If bTangent2 = True Then
-                                                usedEntity(j) = bUseInfo44(0)
+                                            usedEdges(j) = outerEndLines2
+                                            otherEdges(j) = outerStartLines2
+                                            If bRightAngle2 = True Then
+                                                usedEntity(j) = outerEndLines2(0)
                                             Else
                                                 usedSketchPoint(j) = swSketchPoint2
                                             End If
@@ -712,11 +684,9 @@ Public Class WelvaVio
                         Vertex1 = vertexList(k)(1)
                     End If
                     Dim Vertex2 As Vertex = Nothing
-                    Dim usedE22 As Edge()
-                    usedE22 = otherEdges(k)
                     Dim e1 As Edge
                     'only find out startPoint
-                    For Each e1 In usedE22
+                    For Each e1 In otherEdges(k)
                         Dim Vertex3 As Vertex = e1.GetStartVertex
                         Dim Vertex4 As Vertex = e1.GetEndVertex
                         point1 = Vertex3.GetPoint
