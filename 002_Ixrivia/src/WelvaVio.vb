@@ -1058,31 +1058,26 @@ Public Class WelvaVio
         Dim swMathPoint As MathPoint
         Dim swMathPoint111 As MathPoint, swMathPoint211 As MathPoint, swMathPoint311 As MathPoint
 
-        Dim pointCoord11 As Object = Nothing
-
         Dim arrayData(2) As Double
         arrayData(0) = modelX
         arrayData(1) = modelY
         arrayData(2) = modelZ
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint111 = swMathPoint.MultiplyTransform(swTransView)
 
         arrayData(0) = modelX2
         arrayData(1) = modelY2
         arrayData(2) = modelZ2
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint211 = swMathPoint.MultiplyTransform(swTransView)
 
         arrayData(0) = X
         arrayData(1) = Y
         arrayData(2) = Z
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint311 = swMathPoint.MultiplyTransform(swTransView)
 
         If swMathPoint111 Is Nothing = True Or swMathPoint211 Is Nothing = True Or swMathPoint311 Is Nothing = True Then
@@ -1157,39 +1152,33 @@ Public Class WelvaVio
         Dim swMathPoint111 As MathPoint, swMathPoint211 As MathPoint
         Dim swMathPoint311 As MathPoint, swMathPoint411 As MathPoint
 
-        Dim pointCoord11 As Object = Nothing
-
         Dim arrayData(2) As Double
         arrayData(0) = modelX
         arrayData(1) = modelY
         arrayData(2) = modelZ
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint111 = swMathPoint.MultiplyTransform(swTransView)
 
         arrayData(0) = modelX2
         arrayData(1) = modelY2
         arrayData(2) = modelZ2
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint211 = swMathPoint.MultiplyTransform(swTransView)
 
         arrayData(0) = X1
         arrayData(1) = Y1
         arrayData(2) = Z1
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint311 = swMathPoint.MultiplyTransform(swTransView)
 
         arrayData(0) = X2
         arrayData(1) = Y2
         arrayData(2) = Z2
-        pointCoord11 = arrayData
 
-        swMathPoint = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint = swMathUtility.CreatePoint(arrayData)
         swMathPoint411 = swMathPoint.MultiplyTransform(swTransView)
 
         If swMathPoint111 Is Nothing = True Or swMathPoint211 Is Nothing = True Or _
@@ -1278,23 +1267,19 @@ Public Class WelvaVio
         Dim swMathPoint11 As MathPoint, swMathPoint21 As MathPoint
         Dim swMathPoint111 As MathPoint, swMathPoint211 As MathPoint
 
-        Dim pointCoord11 As Object = Nothing
-
         Dim arrayData(2) As Double
         arrayData(0) = modelX
         arrayData(1) = modelY
         arrayData(2) = modelZ
-        pointCoord11 = arrayData
 
-        swMathPoint11 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint11 = swMathUtility.CreatePoint(arrayData)
         swMathPoint111 = swMathPoint11.MultiplyTransform(swTransView)
 
         arrayData(0) = modelX2
         arrayData(1) = modelY2
         arrayData(2) = modelZ2
-        pointCoord11 = arrayData
 
-        swMathPoint21 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint21 = swMathUtility.CreatePoint(arrayData)
         swMathPoint211 = swMathPoint21.MultiplyTransform(swTransView)
 
         If swMathPoint111 Is Nothing = True Or swMathPoint211 Is Nothing = True Then
@@ -1326,23 +1311,19 @@ Public Class WelvaVio
         Dim swMathPoint11 As MathPoint, swMathPoint21 As MathPoint
         Dim swMathPoint111 As MathPoint, swMathPoint211 As MathPoint
 
-        Dim pointCoord11 As Object = Nothing
-
         Dim arrayData(2) As Double
         arrayData(0) = modelX
         arrayData(1) = modelY
         arrayData(2) = modelZ
-        pointCoord11 = arrayData
 
-        swMathPoint11 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint11 = swMathUtility.CreatePoint(arrayData)
         swMathPoint111 = swMathPoint11.MultiplyTransform(swTransView)
 
         arrayData(0) = modelX2
         arrayData(1) = modelY2
         arrayData(2) = modelZ2
-        pointCoord11 = arrayData
 
-        swMathPoint21 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint21 = swMathUtility.CreatePoint(arrayData)
         swMathPoint211 = swMathPoint21.MultiplyTransform(swTransView)
 
 
@@ -1397,23 +1378,19 @@ Public Class WelvaVio
         Dim swMathPoint11 As MathPoint, swMathPoint21 As MathPoint
         Dim swMathPoint111 As MathPoint, swMathPoint211 As MathPoint
 
-        Dim pointCoord11 As Object = Nothing
-
         Dim arrayData(2) As Double
         arrayData(0) = modelX
         arrayData(1) = modelY
         arrayData(2) = modelZ
-        pointCoord11 = arrayData
 
-        swMathPoint11 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint11 = swMathUtility.CreatePoint(arrayData)
         swMathPoint111 = swMathPoint11.MultiplyTransform(swTransView)
 
         arrayData(0) = modelX2
         arrayData(1) = modelY2
         arrayData(2) = modelZ2
-        pointCoord11 = arrayData
 
-        swMathPoint21 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint21 = swMathUtility.CreatePoint(arrayData)
         swMathPoint211 = swMathPoint21.MultiplyTransform(swTransView)
 
 
@@ -1462,39 +1439,34 @@ Public Class WelvaVio
         swMathUtility = swApp.GetMathUtility
         Dim swMathPoint11, swMathPoint21, swMathPointMe1, swMathPointMe2, swMathPointBigCircle11, swMathPointBigCircle22 As MathPoint
         Dim swMathPoint111, swMathPoint211 As MathPoint
-        Dim pointCoord11 As Object = Nothing
 
         Dim arrayData(2) As Double
         arrayData(0) = modelX
         arrayData(1) = modelY
         arrayData(2) = modelZ
-        pointCoord11 = arrayData
 
-        swMathPoint11 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint11 = swMathUtility.CreatePoint(arrayData)
         swMathPoint111 = swMathPoint11.MultiplyTransform(swTransView)
 
         arrayData(0) = modelX2
         arrayData(1) = modelY2
         arrayData(2) = modelZ2
-        pointCoord11 = arrayData
 
-        swMathPoint21 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPoint21 = swMathUtility.CreatePoint(arrayData)
         swMathPoint211 = swMathPoint21.MultiplyTransform(swTransView)
 
         arrayData(0) = bigX1
         arrayData(1) = bigY1
         arrayData(2) = bigZ1
-        pointCoord11 = arrayData
 
-        swMathPointBigCircle11 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPointBigCircle11 = swMathUtility.CreatePoint(arrayData)
         swMathPointMe1 = swMathPointBigCircle11.MultiplyTransform(swTransView)
 
         arrayData(0) = bigX3
         arrayData(1) = bigY3
         arrayData(2) = bigZ3
-        pointCoord11 = arrayData
 
-        swMathPointBigCircle22 = swMathUtility.CreatePoint(pointCoord11)
+        swMathPointBigCircle22 = swMathUtility.CreatePoint(arrayData)
         swMathPointMe2 = swMathPointBigCircle22.MultiplyTransform(swTransView)
 
 
