@@ -739,20 +739,20 @@ Public Class WelvaVio
     ''' <summary>
     ''' Reports what is still free on one side of a bend. When usedinfo is True it returns nothing.
     ''' Otherwise it returns the tangent lines, plus a selectable entity: the first line for a 90
-    ''' degree bend, or iiPointEntity for any other.
+    ''' degree bend, or pointEntity for any other.
     ''' </summary>
-    Private Sub mmUsedInfo(ByVal usedinfo As Boolean, ByVal iiAngle90 As Boolean, ByRef unUsedEdges() As Edge, _
-                                ByRef unUsedSelectEnt As Entity, ByVal iiTangentEdgek() As Edge, ByVal iiPointEntity As Entity)
+    Private Sub GetUnusedInfo(ByVal usedinfo As Boolean, ByVal angle90 As Boolean, ByRef unUsedEdges() As Edge, _
+                                ByRef unUsedSelectEnt As Entity, ByVal tangentEdges() As Edge, ByVal pointEntity As Entity)
         If usedinfo = True Then
             unUsedEdges = Nothing
             unUsedSelectEnt = Nothing
         Else
 
-            unUsedEdges = iiTangentEdgek
-            If iiAngle90 = True Then
-                unUsedSelectEnt = iiTangentEdgek(0)
+            unUsedEdges = tangentEdges
+            If angle90 = True Then
+                unUsedSelectEnt = tangentEdges(0)
             Else
-                unUsedSelectEnt = iiPointEntity
+                unUsedSelectEnt = pointEntity
             End If
         End If
     End Sub
@@ -767,7 +767,6 @@ Public Class WelvaVio
                                ByRef selePointEn As SketchPoint, ByRef swview As View) As Boolean
         selePointEn = Nothing
         Dim DevalX() As Double, DevalY() As Double, DevalZ() As Double
-        Dim FunctionReturn1 As Boolean = False
         ReDim Vertex(3), Xeval(3), Yeval(3), Zeval(3), DevalX(3), DevalY(3), DevalZ(3)
 
         Dim bResult As Boolean
@@ -850,81 +849,72 @@ Public Class WelvaVio
         End If
 
         'get a modular vector for later compare
-        Dim mathVector11 As MathVector
+        Dim innerStartVector As MathVector
         dataArray1(0) = param3SC(3)
         dataArray1(1) = param3SC(4)
         dataArray1(2) = param3SC(5)
-        mathVector11 = swMathUtility.CreateVector(dataArray1)
-        Dim NmathVector11 As MathVector = mathVector11.Normalise
-        Dim ArraymathVector11 As Object
-        ArraymathVector11 = NmathVector11.ArrayData
+        innerStartVector = swMathUtility.CreateVector(dataArray1)
+        Dim innerStartDirection As Object = innerStartVector.Normalise.ArrayData
 
-        Dim mathVector22 As MathVector
+        Dim outerStartVector As MathVector
         dataArray1(0) = param1BC(3)
         dataArray1(1) = param1BC(4)
         dataArray1(2) = param1BC(5)
-        mathVector22 = swMathUtility.CreateVector(dataArray1)
-        Dim NmathVector22 As MathVector = mathVector22.Normalise
-        Dim ArraymathVector22 As Object
-        ArraymathVector22 = NmathVector22.ArrayData
+        outerStartVector = swMathUtility.CreateVector(dataArray1)
+        Dim outerStartDirection As Object = outerStartVector.Normalise.ArrayData
 
-        Dim bAngle90 As Boolean
+        Dim bStartsAligned As Boolean
 
         '两个起点方向相同或相反
-        bAngle90 = Round(ArraymathVector11(0), 7) = Round(ArraymathVector22(0), 7) And _
-                   Round(ArraymathVector11(1), 7) = Round(ArraymathVector22(1), 7) And _
-                   Round(ArraymathVector11(2), 7) = Round(ArraymathVector22(2), 7)
+        bStartsAligned = Round(innerStartDirection(0), 7) = Round(outerStartDirection(0), 7) And _
+                         Round(innerStartDirection(1), 7) = Round(outerStartDirection(1), 7) And _
+                         Round(innerStartDirection(2), 7) = Round(outerStartDirection(2), 7)
 
-        bAngle90 = bAngle90 Or (Round(ArraymathVector11(0), 7) = -Round(ArraymathVector22(0), 7) And _
-                                Round(ArraymathVector11(1), 7) = -Round(ArraymathVector22(1), 7) And _
-                                Round(ArraymathVector11(2), 7) = -Round(ArraymathVector22(2), 7))
+        bStartsAligned = bStartsAligned Or (Round(innerStartDirection(0), 7) = -Round(outerStartDirection(0), 7) And _
+                                            Round(innerStartDirection(1), 7) = -Round(outerStartDirection(1), 7) And _
+                                            Round(innerStartDirection(2), 7) = -Round(outerStartDirection(2), 7))
 
         ' When the inner and outer arcs run in opposite directions, the outer arc's start and end
         ' data are swapped so that index 1 sits beside index 0 and index 3 beside index 2. Vertex,
         ' point and derivative must be swapped together, or the later pairings mix up the ends.
-        If bAngle90 = False Then
-            Dim Vett As Vertex
-            Vett = Vertex(1)
+        If bStartsAligned = False Then
+            Dim tempVertex As Vertex
+            tempVertex = Vertex(1)
             Vertex(1) = Vertex(3)
-            Vertex(3) = Vett
-            Dim Xevaltt As Double
-            Xevaltt = Xeval(1)
+            Vertex(3) = tempVertex
+            Dim tempValue As Double
+            tempValue = Xeval(1)
             Xeval(1) = Xeval(3)
-            Xeval(3) = Xevaltt
-            Xevaltt = Yeval(1)
+            Xeval(3) = tempValue
+            tempValue = Yeval(1)
             Yeval(1) = Yeval(3)
-            Yeval(3) = Xevaltt
+            Yeval(3) = tempValue
 
-            Xevaltt = Zeval(1)
+            tempValue = Zeval(1)
             Zeval(1) = Zeval(3)
-            Zeval(3) = Xevaltt
+            Zeval(3) = tempValue
 
-            Xevaltt = DevalX(1)
+            tempValue = DevalX(1)
             DevalX(1) = DevalX(3)
-            DevalX(3) = Xevaltt
+            DevalX(3) = tempValue
 
-            Xevaltt = DevalY(1)
+            tempValue = DevalY(1)
             DevalY(1) = DevalY(3)
-            DevalY(3) = Xevaltt
+            DevalY(3) = tempValue
 
-            Xevaltt = DevalZ(1)
+            tempValue = DevalZ(1)
             DevalZ(1) = DevalZ(3)
-            DevalZ(3) = Xevaltt
+            DevalZ(3) = tempValue
         End If
-        Dim vertexEdges As Object
-        Dim ArrEg As Object
-
-        ArrEg = visibleLineEdge
-        vertexEdges = Vertex(0).GetEdges
         Dim isTangent1, isTangent2, isTangent3, isTangent4 As Boolean
-        If Not IsNothing(ArrEg) Then
+        If Not IsNothing(visibleLineEdge) Then
             ' Each end's derivative gives the direction a line must follow to be tangent there.
             ' Every returned array has at least one slot, and slot 0 is Nothing when no line
             ' matched.
-            isTangent1 = MatchTangentEdge5(ArrEg, DevalX(0), DevalY(0), DevalZ(0), Xeval(0), Yeval(0), Zeval(0), tangentEdge0, swview)
-            isTangent2 = MatchTangentEdge5(ArrEg, DevalX(1), DevalY(1), DevalZ(1), Xeval(1), Yeval(1), Zeval(1), tangentEdge1, swview)
-            isTangent3 = MatchTangentEdge5(ArrEg, DevalX(2), DevalY(2), DevalZ(2), Xeval(2), Yeval(2), Zeval(2), tangentEdge2, swview)
-            isTangent4 = MatchTangentEdge5(ArrEg, DevalX(3), DevalY(3), DevalZ(3), Xeval(3), Yeval(3), Zeval(3), tangentEdge3, swview)
+            isTangent1 = MatchTangentEdge5(visibleLineEdge, DevalX(0), DevalY(0), DevalZ(0), Xeval(0), Yeval(0), Zeval(0), tangentEdge0, swview)
+            isTangent2 = MatchTangentEdge5(visibleLineEdge, DevalX(1), DevalY(1), DevalZ(1), Xeval(1), Yeval(1), Zeval(1), tangentEdge1, swview)
+            isTangent3 = MatchTangentEdge5(visibleLineEdge, DevalX(2), DevalY(2), DevalZ(2), Xeval(2), Yeval(2), Zeval(2), tangentEdge2, swview)
+            isTangent4 = MatchTangentEdge5(visibleLineEdge, DevalX(3), DevalY(3), DevalZ(3), Xeval(3), Yeval(3), Zeval(3), tangentEdge3, swview)
         End If
 
         If Not (isTangent2 And isTangent3 And isTangent4 And isTangent1) Then
@@ -981,8 +971,7 @@ Public Class WelvaVio
             swApp.SetUserPreferenceToggle(249, True)
         End If
 
-        FunctionReturn1 = True
-        Return FunctionReturn1
+        Return True
     End Function
 
     ''' <summary>
@@ -1021,14 +1010,14 @@ Public Class WelvaVio
 
                 matchLine = MatchInDrawing2(valueX, valueY, valueZ, Xpt, Ypt, Zpt, swview, vPointEnd(0), vPointEnd(1), vPointEnd(2), _
                                                                             vPointStart(0), vPointStart(1), vPointStart(2))
-                Dim bIsInrage As Boolean
-                bIsInrage = MatchInDrawingLine(vPointEnd(0), vPointEnd(1), vPointEnd(2), vPointStart(0), _
+                Dim bIsInRange As Boolean
+                bIsInRange = MatchInDrawingLine(vPointEnd(0), vPointEnd(1), vPointEnd(2), vPointStart(0), _
                                                 vPointStart(1), vPointStart(2), swview, _
                                                 Xpt, Ypt, Zpt)
                 ' Both tests are needed. Parallel alone accepts any line with the same slope
                 ' elsewhere in the view, and on-segment alone accepts a line that merely crosses
                 ' the point.
-                If matchLine = True And bIsInrage = True Then
+                If matchLine = True And bIsInRange = True Then
                     MatchTangentEdge5 = True
                     ReDim Preserve ReturnTangentEdge(i)
                     ReturnTangentEdge(i) = swEdge

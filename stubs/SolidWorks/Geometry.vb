@@ -8,7 +8,6 @@ Namespace SolidWorks.Interop.sldworks
         Inherits Entity
         Private ReadOnly point As Double()
         Friend Component As Component2
-        Friend ReadOnly Edges As New List(Of Edge)
 
         Public Sub New(x As Double, y As Double, z As Double)
             point = {x, y, z}
@@ -16,10 +15,6 @@ Namespace SolidWorks.Interop.sldworks
 
         Public Function GetPoint() As Object
             Return point.Clone()
-        End Function
-
-        Public Function GetEdges() As Object
-            Return Edges.ToArray()
         End Function
 
         ''' <summary>Selects the vertex in the view that shows its component.</summary>
@@ -51,8 +46,6 @@ Namespace SolidWorks.Interop.sldworks
             Me.startVertex = startVertex
             Me.endVertex = endVertex
             Me.curve = curve
-            startVertex.Edges.Add(Me)
-            If endVertex IsNot startVertex Then endVertex.Edges.Add(Me)
         End Sub
 
         Public Function GetCurve() As Curve
