@@ -10,31 +10,28 @@ Public Class drawing
 
 
     ''' <summary>
-    ''' Tries the opposite flip state and keeps it only if more entities of type 1 become visible;
-    ''' otherwise the original state is put back.
+    ''' Tries the opposite flip state and keeps it only if more edges become visible; otherwise the
+    ''' original state is put back.
     ''' </summary>
     Public Sub FipView(ByVal swview As SolidWorks.Interop.sldworks.View)
         Dim Flip As Boolean
-        Dim NumVertices As Long
-        Dim ii As Long
-        Dim eFirst As Boolean, eLast As Boolean
+        Dim NumEdges As Long
+        Dim flippedEdges As Long
 
-        eFirst = (swview Is Nothing)
-        If eFirst Then
+        If swview Is Nothing Then
             Exit Sub
         End If
 
         Flip = swview.FlipView
 
-        NumVertices = swview.GetVisibleEntityCount2(Nothing, 1)
+        NumEdges = swview.GetVisibleEntityCount2(Nothing, swViewEntityType_e.swViewEntityType_Edge)
 
         swview.FlipView = Not Flip
 
-        ii = swview.GetVisibleEntityCount2(Nothing, 1)
+        flippedEdges = swview.GetVisibleEntityCount2(Nothing, swViewEntityType_e.swViewEntityType_Edge)
 
         ' Strictly greater is required, so an equal count also restores the original flip.
-        eLast = (ii > NumVertices)
-        If eLast Then
+        If flippedEdges > NumEdges Then
             Exit Sub
         End If
 
@@ -49,15 +46,14 @@ Public Class drawing
  ByVal X() As Double, ByVal Y() As Double, ByVal Z() As Double, ByVal icenum As Integer, ByVal xyznum() As Double, ByVal swview As SWW.View) As Boolean
 
 
-        Dim boollstatus As Boolean
-        Dim inv As SWW.MathTransform
-        Dim p1 As SWW.MathTransform
+        Dim boolstatus As Boolean
+        Dim sketchTransform As SWW.MathTransform
+        Dim viewTransform As SWW.MathTransform
         Dim view2Sketch As SWW.Sketch
         Dim swMathUtil As SWW.MathUtility
         Dim pt1 As SWW.MathPoint, pt2 As SWW.MathPoint, pt3 As SWW.MathPoint
         Dim t1 As SWW.MathPoint, t2 As SWW.MathPoint, t3 As SWW.MathPoint
         Dim X12() As Double
-        Dim potin1 As Object
 
         Dim x1 As Double, y1 As Double, z1 As Double
         Dim x2 As Double, y2 As Double, z2 As Double
@@ -67,10 +63,6 @@ Public Class drawing
 
         Dim barcx As Double, barcy As Double, barcz As Double
         Dim angle As Double
-        Dim k As Double
-
-        Dim swLayerMgr As SWW.LayerMgr
-        Dim activeView As SWW.View
 
         Done = False
         swRotate2 = False
@@ -86,14 +78,12 @@ Public Class drawing
         ' No path below exits early, so inference is always switched back on at the end.
         swApp.SetUserPreferenceToggle(swUserPreferenceToggle_e.swSketchInference, False)
 
-        activeView = Nothing
-        swLayerMgr = swDrawing.GetLayerManager
 
         If swview.IsFlatPatternView Then
 
             view2Sketch = swview.GetSketch
-            p1 = swview.ModelToViewTransform
-            inv = view2Sketch.ModelToSketchTransform
+            viewTransform = swview.ModelToViewTransform
+            sketchTransform = view2Sketch.ModelToSketchTransform
 
             swMathUtil = swApp.GetMathUtility
 
@@ -101,26 +91,23 @@ Public Class drawing
             X12(0) = X(0)
             X12(1) = Y(0)
             X12(2) = Z(0)
-            potin1 = X12
-            pt1 = swMathUtil.CreatePoint(potin1)
+            pt1 = swMathUtil.CreatePoint(X12)
 
             X12(0) = X(1)
             X12(1) = Y(1)
             X12(2) = Z(1)
-            potin1 = X12
-            pt2 = swMathUtil.CreatePoint(potin1)
+            pt2 = swMathUtil.CreatePoint(X12)
 
             X12(0) = X(2)
             X12(1) = Y(2)
             X12(2) = Z(2)
-            potin1 = X12
-            pt3 = swMathUtil.CreatePoint(potin1)
+            pt3 = swMathUtil.CreatePoint(X12)
 
             ' Points go from model space to view space, then into the view sketch's space. Only
             ' their X and Y are used for the lengths and the angle.
-            t1 = pt1.MultiplyTransform(p1).MultiplyTransform(inv)
-            t2 = pt2.MultiplyTransform(p1).MultiplyTransform(inv)
-            t3 = pt3.MultiplyTransform(p1).MultiplyTransform(inv)
+            t1 = pt1.MultiplyTransform(viewTransform).MultiplyTransform(sketchTransform)
+            t2 = pt2.MultiplyTransform(viewTransform).MultiplyTransform(sketchTransform)
+            t3 = pt3.MultiplyTransform(viewTransform).MultiplyTransform(sketchTransform)
 
             x1 = t1.ArrayData(0)
             y1 = t1.ArrayData(1)
@@ -154,14 +141,12 @@ Public Class drawing
             barcx = Math.Round(barcx - x2, 7)
             barcy = Math.Round(barcy - y2, 7)
 
-            k = Math.PI
-
             ' Examples: dx=0 gives pi/2; dx=1, dy=1 gives 3pi/4; dx=1, dy=-1 gives pi/4; dy=0
             ' gives 0. Both zero falls into the first branch.
             If barcx = 0 Then
-                angle = k / 2
+                angle = Math.PI / 2
             ElseIf barcy * barcx > 0 Then
-                angle = k - Math.Atan(Math.Abs(barcy) / Math.Abs(barcx))
+                angle = Math.PI - Math.Atan(Math.Abs(barcy) / Math.Abs(barcx))
             ElseIf barcy * barcx < 0 Then
                 angle = Math.Atan(Math.Abs(barcy) / Math.Abs(barcx))
             ElseIf barcy = 0 Then
@@ -174,9 +159,9 @@ Public Class drawing
 
             swDrawing.ActivateView(swview.Name)
 
-            boollstatus = swDrawing.Extension.SelectByID2(swview.Name, "DRAWINGVIEW", 0, 0, 0, False, 0, Nothing, 0)
+            boolstatus = swDrawing.Extension.SelectByID2(swview.Name, "DRAWINGVIEW", 0, 0, 0, False, 0, Nothing, 0)
 
-            boollstatus = swDrawing.DrawingViewRotate(angle)
+            boolstatus = swDrawing.DrawingViewRotate(angle)
 
         End If
 
@@ -189,8 +174,7 @@ Public Class drawing
 
 
     ''' <summary>
-    ''' Runs only if some visible component shows at least 3 entities of type 2, which are read as
-    ''' vertices below.
+    ''' Runs only if some visible component shows at least 3 vertices.
     ''' </summary>
     Public Sub DimBoundary(ByVal swApp As SWW.SldWorks, ByVal swDrawing As SWW.DrawingDoc, ByVal myview As SWW.View)
 
@@ -199,22 +183,22 @@ Public Class drawing
         Dim swMathUtil As SWW.MathUtility
         Dim swCompArray As Object
         Dim swComp As Object
-        Dim lVertIndex1 As Integer
+        Dim lCompIndex As Integer
         Dim bVertHasVisEndPt As Boolean
 
         bVertHasVisEndPt = False
 
         swCompArray = myview.GetVisibleComponents()
 
-        For lVertIndex1 = LBound(swCompArray) To UBound(swCompArray)
+        For lCompIndex = LBound(swCompArray) To UBound(swCompArray)
 
-            swComp = swCompArray(lVertIndex1)
+            swComp = swCompArray(lCompIndex)
 
-            If myview.GetVisibleEntityCount2(swComp, 2) >= 3 Then
+            If myview.GetVisibleEntityCount2(swComp, swViewEntityType_e.swViewEntityType_Vertex) >= 3 Then
                 bVertHasVisEndPt = True
             End If
 
-        Next lVertIndex1
+        Next lCompIndex
 
         If bVertHasVisEndPt Then
 
@@ -237,7 +221,6 @@ Public Class drawing
         Dim myMathP As SWW.MathPoint
         Dim myMathT As SWW.MathTransform
         Dim Data_test(2) As Double
-        Dim mydataPt As Object
         Dim xform As SWW.MathPoint
         Dim lNumVerts As Integer
         Dim i As Integer
@@ -256,9 +239,7 @@ Public Class drawing
             Data_test(2) = Data(3 * i + 2)
 
 
-            mydataPt = Data_test
-
-            myMathP = swMathUtil.CreatePoint(mydataPt)
+            myMathP = swMathUtil.CreatePoint(Data_test)
 
             xform = myMathP.MultiplyTransform(myMathT)
 
@@ -288,13 +269,10 @@ Public Class drawing
         Dim leftVert As Long, rightVert As Long, bottomVert As Long, topVert As Long
         Dim i As Integer
         Dim lastVert As Integer
-        Dim swSelMgr As SWW.SelectionMgr
 
 
         ' Tolerance for treating two coordinates as equal.
         pos = 0.00000001
-
-        swSelMgr = swDrawing.SelectionManager
 
         Dim topPt(2) As Double, bottomPt(2) As Double, leftPt(2) As Double, rightPt(2) As Double
 
@@ -392,17 +370,13 @@ Public Class drawing
     ByRef VertexObj() As SWW.Vertex)
 
         Dim swComp As SWW.Component2
-        Dim vCompArray As Long
         Dim vert As Long
-        Dim outlevertexarray As Object
+        Dim vertexPoint As Object
         Dim Componentarray As Object
-        Dim swCompArray As Object
+        Dim vertexArray As Object
         Dim CompNo As Long
-        Dim boolstatus As Boolean
-        Dim corn_num As Integer
+        Dim vertexCount As Integer
 
-
-        vCompArray = myview.GetVisibleComponentCount()
 
         Componentarray = myview.GetVisibleComponents()
 
@@ -410,31 +384,29 @@ Public Class drawing
 
             swComp = Componentarray(CompNo)
 
-            swCompArray = myview.GetVisibleEntities2(swComp, 2)
+            vertexArray = myview.GetVisibleEntities2(swComp, swViewEntityType_e.swViewEntityType_Vertex)
 
-            boolstatus = IsNothing(swCompArray)
+            If Not IsNothing(vertexArray) Then
 
-            If Not boolstatus Then
-
-                corn_num = UBound(swCompArray) + 1
+                vertexCount = UBound(vertexArray) + 1
 
                 ' Each component with entities re-sizes both arrays, so a later component replaces
                 ' an earlier one's vertices.
-                ReDim vertexPt(3 * corn_num - 1)
-                ReDim VertexObj(corn_num)
+                ReDim vertexPt(3 * vertexCount - 1)
+                ReDim VertexObj(vertexCount)
 
-                For vert = 0 To corn_num - 1
+                For vert = 0 To vertexCount - 1
 
-                    VertexObj(vert) = swCompArray(vert)
+                    VertexObj(vert) = vertexArray(vert)
 
                     ' A Nothing entry leaves its three coordinates at zero.
                     If Not VertexObj(vert) Is Nothing Then
 
-                        outlevertexarray = VertexObj(vert).GetPoint()
+                        vertexPoint = VertexObj(vert).GetPoint()
 
-                        vertexPt(3 * vert) = outlevertexarray(0)
-                        vertexPt(3 * vert + 1) = outlevertexarray(1)
-                        vertexPt(3 * vert + 2) = outlevertexarray(2)
+                        vertexPt(3 * vert) = vertexPoint(0)
+                        vertexPt(3 * vert + 1) = vertexPoint(1)
+                        vertexPt(3 * vert + 2) = vertexPoint(2)
 
                     End If
 
