@@ -34,7 +34,7 @@ Public Class CommonMethod
     Public Shared Function EnableFlattern(swPart As PartDoc,
                     ByRef Done As Boolean, ByRef swEnable As Boolean, ByRef Finalthickness As Double) As Boolean
         Dim swFeature As Feature
-        Dim swVBpartFD As SheetMetalFeatureData
+        Dim swSheetMetalData As SheetMetalFeatureData
         Dim boolstatus As Boolean
         Dim retval As Long
         Dim flatpatterncreated As Boolean
@@ -52,9 +52,9 @@ Public Class CommonMethod
         While Not swFeature Is Nothing
             typeName = swFeature.GetTypeName()
             If typeName = GetText(36) Then
-                swVBpartFD = swFeature.GetDefinition()
-                If Not swVBpartFD Is Nothing Then
-                    Finalthickness = swVBpartFD.Thickness
+                swSheetMetalData = swFeature.GetDefinition()
+                If Not swSheetMetalData Is Nothing Then
+                    Finalthickness = swSheetMetalData.Thickness
                     ' Thickness is rounded to 6 decimals, e.g. 0.0015000000002 becomes 0.0015. If
                     ' several features match, the last one's value is kept.
                     Finalthickness = System.Math.Round(Finalthickness, 6)
@@ -168,7 +168,7 @@ Public Class CommonMethod
                 vOutline = swView.GetOutline()
                 swMathUtil = swApp.GetMathUtility()
                 swXform = swView.ModelToViewTransform
-                vEdges = swView.GetVisibleEntities2(Nothing, 1)
+                vEdges = swView.GetVisibleEntities2(Nothing, swViewEntityType_e.swViewEntityType_Edge)
                 ReDim vEdgeArr(UBound(vEdges))
                 nIndex = 0
                 For Each vItem In vEdges
@@ -295,9 +295,8 @@ Public Class CommonMethod
         vVisibleCompArr = myview.GetVisibleComponents()
         For i = LBound(vVisibleCompArr) To UBound(vVisibleCompArr)
             vSWComponent = vVisibleCompArr(i)
-            ' Items of type 2 are read as Vertex elsewhere. One component with 3 or more is enough
-            ' to dimension the view.
-            If myview.GetVisibleEntityCount2(vSWComponent, 2) >= 3 Then
+            ' One component with 3 or more vertices is enough to dimension the view.
+            If myview.GetVisibleEntityCount2(vSWComponent, swViewEntityType_e.swViewEntityType_Vertex) >= 3 Then
                 Flag = True
             End If
         Next
@@ -326,7 +325,7 @@ Public Class CommonMethod
         ' component that returned vertices.
         For i = LBound(swCompArr) To UBound(swCompArr)
             swComp = swCompArr(i)
-            swVertexArr = myview.GetVisibleEntities2(swComp, 2)
+            swVertexArr = myview.GetVisibleEntities2(swComp, swViewEntityType_e.swViewEntityType_Vertex)
             If Not IsNothing(swVertexArr) Then
                 sVcnt = UBound(swVertexArr) + 1
                 ' Points are flattened into x,y,z triplets, with vertex k at 3k..3k+2. Example: 4
@@ -353,7 +352,6 @@ Public Class CommonMethod
         Dim swOutPt As MathPoint
         Dim swModelView As MathTransform
         Dim x_vec(2) As Double
-        Dim ArrData As Object
         Dim i As Integer
 
         'Get the view transform
@@ -365,13 +363,12 @@ Public Class CommonMethod
             x_vec(0) = Data(3 * i)
             x_vec(1) = Data(3 * i + 1)
             x_vec(2) = Data(3 * i + 2)
-            ArrData = x_vec
-            swOutPt = swMathUtil.CreatePoint(ArrData)
-            swPt = swOutPt.MultiplyTransform(swModelView)
+            swPt = swMathUtil.CreatePoint(x_vec)
+            swOutPt = swPt.MultiplyTransform(swModelView)
 
-            Data(3 * i) = swPt.ArrayData(0)
-            Data(3 * i + 1) = swPt.ArrayData(1)
-            Data(3 * i + 2) = swPt.ArrayData(2)
+            Data(3 * i) = swOutPt.ArrayData(0)
+            Data(3 * i + 1) = swOutPt.ArrayData(1)
+            Data(3 * i + 2) = swOutPt.ArrayData(2)
         Next
 
     End Sub
@@ -383,12 +380,12 @@ Public Class CommonMethod
         Dim BottomVertex() As Double
         Dim LeftVertex() As Double
         Dim rightVertex() As Double
-        Dim tAxix As Long
-        Dim pAxix As Long
-        Dim rightAxix As Long
-        Dim leftAxix As Long
+        Dim topIndex As Long
+        Dim bottomIndex As Long
+        Dim rightIndex As Long
+        Dim leftIndex As Long
         Dim i As Integer
-        Dim vertexOutline As Object
+        Dim viewOutline As Object
         Dim valX As Double
         Dim valY As Double
         Dim bothpointX As Double
@@ -420,10 +417,10 @@ Public Class CommonMethod
         rightVertex(1) = Data(1)
         rightVertex(2) = Data(2)
 
-        leftAxix = 0
-        rightAxix = 0
-        tAxix = 0
-        pAxix = 0
+        leftIndex = 0
+        rightIndex = 0
+        topIndex = 0
+        bottomIndex = 0
 
         For i = 0 To (UBound(Data) + 1) / 3 - 1
             ' VB's And binds tighter than Or, so each test reads "strictly beyond by more than
@@ -434,13 +431,13 @@ Public Class CommonMethod
                 TopVertex(0) = Data(3 * i)
                 TopVertex(1) = Data(3 * i + 1)
                 TopVertex(2) = Data(3 * i + 2)
-                tAxix = i
+                topIndex = i
             End If
             If Data(3 * i + 1) - BottomVertex(1) < -dTolerance Or Math.Abs(Data(3 * i + 1) - BottomVertex(1)) < dTolerance And BottomVertex(0) - Data(3 * i) > dTolerance Then
                 BottomVertex(0) = Data(3 * i)
                 BottomVertex(1) = Data(3 * i + 1)
                 BottomVertex(2) = Data(3 * i + 2)
-                pAxix = i
+                bottomIndex = i
             End If
             ' Left keeps the smallest X with ties going to larger Y; right keeps the largest X
             ' with ties going to larger Y.
@@ -448,33 +445,33 @@ Public Class CommonMethod
                 LeftVertex(0) = Data(3 * i)
                 LeftVertex(1) = Data(3 * i + 1)
                 LeftVertex(2) = Data(3 * i + 2)
-                leftAxix = i
+                leftIndex = i
             End If
             If Data(3 * i) - rightVertex(0) > dTolerance Or Math.Abs(Data(3 * i) - rightVertex(0)) < dTolerance And rightVertex(1) - Data(3 * i + 1) < -dTolerance Then
                 rightVertex(0) = Data(3 * i)
                 rightVertex(1) = Data(3 * i + 1)
                 rightVertex(2) = Data(3 * i + 2)
-                rightAxix = i
+                rightIndex = i
             End If
         Next
 
-        vertexOutline = myview.GetOutline()
+        viewOutline = myview.GetOutline()
         ' The left/right pair is dimensioned at the outline's top edge, centred horizontally. The
         ' top/bottom pair is placed at the left edge, halfway up. GetOutline returns xmin, ymin,
         ' xmax, ymax.
-        valX = (vertexOutline(2) + vertexOutline(0)) / 2
-        valY = vertexOutline(3)
-        bothpointX = vertexOutline(0)
-        bothpointY = (vertexOutline(3) + vertexOutline(1)) / 2
+        valX = (viewOutline(2) + viewOutline(0)) / 2
+        valY = viewOutline(3)
+        bothpointX = viewOutline(0)
+        bothpointY = (viewOutline(3) + viewOutline(1)) / 2
 
-        blRetVal = CallByName(VertexObj(leftAxix), GetText(496), CallType.Get, True, Nothing)
-        blRetVal = CallByName(VertexObj(rightAxix), GetText(496), CallType.Get, True, Nothing)
+        blRetVal = CallByName(VertexObj(leftIndex), GetText(496), CallType.Get, True, Nothing)
+        blRetVal = CallByName(VertexObj(rightIndex), GetText(496), CallType.Get, True, Nothing)
         swDimension = CallByName(swDrawing, GetText(514), CallType.Get, valX, valY, 0)
         swFD = swDimension
         CallByName(swDrawing, GetText(114), CallType.Method, True)
 
-        blRetVal = CallByName(VertexObj(tAxix), GetText(496), CallType.Get, True, Nothing)
-        blRetVal = CallByName(VertexObj(pAxix), GetText(496), CallType.Get, True, Nothing)
+        blRetVal = CallByName(VertexObj(topIndex), GetText(496), CallType.Get, True, Nothing)
+        blRetVal = CallByName(VertexObj(bottomIndex), GetText(496), CallType.Get, True, Nothing)
         swDimension = CallByName(swDrawing, GetText(564), CallType.Get, bothpointX, bothpointY, 0)
         swFD = swDimension
         CallByName(swDrawing, GetText(114), CallType.Method, True)
@@ -501,8 +498,6 @@ Public Class CommonMethod
             Exit Sub
         End If
 
-        swModel = swApp.ActiveDoc
-        swModel = swApp.ActiveDoc
         swDrawing = swModel
         myModelView = swDrawing.ActiveDrawingView
         If myModelView Is Nothing Then
@@ -525,7 +520,7 @@ Public Class CommonMethod
             Comp = myComponents(i)
             ' Exactly 2 passes this check, but DimBoundary needs 3 on some component before it
             ' adds any dimension.
-            If myModelView.GetVisibleEntityCount2(Comp, 2) < 2 Then
+            If myModelView.GetVisibleEntityCount2(Comp, swViewEntityType_e.swViewEntityType_Vertex) < 2 Then
                 swApp.SendMsgToUser(GetText(678))
                 Exit Sub
             End If
