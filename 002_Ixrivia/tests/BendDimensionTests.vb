@@ -29,7 +29,7 @@ Public Class BendDimensionTests
     <Fact>
     Public Sub TwoRightAngleBendsGetTheWidthAndBothFlangeHeights()
         Dim s As SheetBuilder = Channel()
-        Dim edges As Object() = s.View.GetVisibleEntities2(s.Body, 1)
+        Dim edges As Object() = s.View.GetVisibleEntities2(s.Body, swViewEntityType_e.swViewEntityType_Edge)
         Dim outerLeft As Edge = edges(0), outerBottom As Edge = edges(5), outerRight As Edge = edges(9)
 
         Run(s)

@@ -1,7 +1,5 @@
 ' Stand-in for the CAD host's documents: a selection list, dimensions that measure what is
 ' selected (in sheet coordinates), sketch points, layers and features, kept in memory.
-Imports SolidWorks.Interop.swconst
-
 Namespace SolidWorks.Interop.sldworks
     Public Class ModelDoc2
         Private ReadOnly documentType As swDocumentTypes_e

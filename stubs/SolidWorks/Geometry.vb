@@ -228,17 +228,17 @@ Namespace SolidWorks.Interop.sldworks
             Return If(components.Count = 0, Nothing, components.ToArray())
         End Function
 
-        ''' <summary>Type 1: edges; 2: their vertices; 4: silhouette edges; of one component, or of all for Nothing.</summary>
+        ''' <summary>Edges, their vertices or silhouette edges of one component, or of all for Nothing.</summary>
         Public Function GetVisibleEntities2(component As Object, type As Integer) As Object
             Dim shown As List(Of Component2) = If(component Is Nothing, components, New List(Of Component2) From {component})
             Dim edges = shown.SelectMany(Function(c) c.Edges).Where(Function(e) e.SeenWhenFlipped Is Nothing OrElse e.SeenWhenFlipped.Value = FlipView)
             Dim found As Object()
             Select Case type
-                Case 1
+                Case swViewEntityType_e.swViewEntityType_Edge
                     found = edges.ToArray()
-                Case 2
+                Case swViewEntityType_e.swViewEntityType_Vertex
                     found = edges.SelectMany(Function(e) {e.GetStartVertex(), e.GetEndVertex()}).Distinct().ToArray()
-                Case 4
+                Case swViewEntityType_e.swViewEntityType_SilhouetteEdge
                     found = shown.SelectMany(Function(c) c.SilhouetteEdges).ToArray()
                 Case Else
                     found = {}

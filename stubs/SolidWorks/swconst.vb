@@ -7,7 +7,7 @@ Namespace SolidWorks.Interop.swconst
         swDocDRAWING = 3
     End Enum
 
-    ''' <summary>Entity kinds of View.GetVisibleEntities2; the parts read 2 as vertices and 4 as silhouette edges.</summary>
+    ''' <summary>Entity kinds of View.GetVisibleEntities2 and GetVisibleEntityCount2.</summary>
     Public Enum swViewEntityType_e
         swViewEntityType_Edge = 1
         swViewEntityType_Vertex = 2
