@@ -6,7 +6,6 @@ Namespace SolidWorks.Interop.sldworks
         ''' <summary>Each selected item with the view it was picked in (Nothing for sketch points and views).</summary>
         Friend ReadOnly Selection As New List(Of KeyValuePair(Of Object, View))
         Public ReadOnly Dimensions As New List(Of DisplayDimension)
-        Public ReadOnly Property SelectionManager As New SelectionMgr()
         Public ReadOnly Property SketchManager As SketchManager
         Public ReadOnly Property Extension As ModelDocExtension
         Private ReadOnly layers As New LayerMgr()
